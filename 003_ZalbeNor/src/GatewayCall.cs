@@ -1334,14 +1334,14 @@ namespace ZalbeNor
 
             try
             {
-                // The async POST runs on a thread-pool thread, and task.Result blocks the caller
+                // The async POST runs on a thread-pool thread, and GetAwaiter().GetResult() blocks the caller
                 // until it ends, so every public method waits out the whole round trip. No timeout
                 // is set here, so HttpClient's default of 100 seconds applies.
                 Task<string> task = Task<string>.Run(delegate ()
                 {
                     return DoHttpRequestAsync(function, parameters);
                 });
-                response = task.Result;
+                response = task.GetAwaiter().GetResult();
                 try
                 {
                     JsonMessage? jsonMessage = JsonSerializer.Deserialize<JsonMessage>(response, _jsonSerializerOptions);

@@ -420,9 +420,9 @@ namespace ZalbeNor
     public class JsonCmContainerType
     {
         /// <summary>
-        /// The property name differs from the JSON field name and has no attribute mapping it, so
-        /// it stays 0 unless naming is mapped elsewhere.
+        /// The property name differs from the JSON field name, so the attribute maps it.
         /// </summary>
+        [JsonPropertyName("type")]
         public uint Id { get; set; } // In the response this is called 'type'
         public uint FirmCode { get; set; }
         /// <summary>
