@@ -395,7 +395,7 @@ Public Class BIMLVContainer
         LModelData.formatType = CS_FormatType_GXML
         LModelData.formatVersion = (New clsGXMLFile).GetGXMLVersion(AFilename)
 
-        Dim LMeta As Meta_Type = LModelData.AddMeta
+        Dim LMeta As bp_DINSPec91350_MultiModel.Meta_Type = LModelData.AddMeta
         LMeta.key = "DP"
         ' Mid is 1-based and skips the dot and the first letter. For example, ".X86" gives "86". A
         ' shorter extension gives a shorter or empty value.
@@ -641,7 +641,7 @@ Public Class BIMLVContainer
                 Dim LModelData As ModelData_Type = LApplModel.AddModelData
                 LModelData.formatType = AFormatType
                 LModelData.formatVersion = AVersion
-                Dim lMeta As Meta_Type = LModelData.AddMeta
+                Dim lMeta As bp_DINSPec91350_MultiModel.Meta_Type = LModelData.AddMeta
                 lMeta.key = "fileFormat"
                 lMeta.value = IO.Path.GetExtension(AFilename)
                 LModelData.AddDataResource.location = IO.Path.GetFileName(AFilename)
@@ -731,16 +731,16 @@ Public Class BIMLVContainer
             If Not IsNothing(LLink) Then
                 Dim lRelatum As Relatum_Type = Nothing
                 ' The first relatum is the BoQ quantity split and the second is the building
-                ' element. TypeName carries the owning model id for each.
+                ' element. m carries the owning model id for each.
                 lRelatum = LLink.AddRelatum
                 If Not IsNothing(lRelatum) Then
                     lRelatum.id = AQtySplitId
-                    lRelatum.TypeName = ABoqModelId
+                    lRelatum.m = ABoqModelId
                 End If
                 lRelatum = LLink.AddRelatum
                 If Not IsNothing(lRelatum) Then
                     lRelatum.id = AElementKey
-                    lRelatum.TypeName = ABuildingModelID
+                    lRelatum.m = ABuildingModelID
                 End If
                 LOK = True
             End If
@@ -815,7 +815,7 @@ Public Class BIMLVContainer
             If Not IsNothing(_MultiModel) Then
 
                 'Read link-modelfiles from zip
-                For Each LLinkModel As bp_DINSPec91350_MultiModel.LinkModel_Type In _MultiModel.LinkModels
+                For Each LLinkModel As bp_DINSPec91350_MultiModel.LinkModel_Type In If(_MultiModel.LinkModels, {})
                     ' A duplicate location in MultiModel.xml makes Hashtable.Add throw. A missing
                     ' entry is stored as Nothing.
                     LinkModels.Add(LLinkModel.location, GetLinkModelFromZip(LLinkModel.location))

@@ -145,7 +145,7 @@ Friend Class clsCtlgBuilder
         Dim result = String.Empty
 
         Dim IDAttr As XmlAttribute
-        IDAttr = ALinkInfo.ParentNode.ParentNode.Attributes.Item("ID")
+        IDAttr = ALinkInfo.ParentNode.ParentNode.Attributes.ItemOf("ID")
         If Not IsNothing(IDAttr) Then
             result = IDAttr.Value
         End If

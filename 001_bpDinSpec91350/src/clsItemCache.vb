@@ -55,11 +55,11 @@ Class clsItemCache
         '   get itemOZ from RNoPart and optional RNoIndex
         '   format each according to bkdn definitions
 
-        result = FormatOzPart(AItem.Attributes.Item("RNoPart").InnerText, _
+        result = FormatOzPart(AItem.Attributes.ItemOf("RNoPart").InnerText, _
                                 GetBoQBkdn("Item"))
 
         Dim LRNoIndex As XmlAttribute
-        LRNoIndex = AItem.Attributes.Item("RNoIndex")
+        LRNoIndex = AItem.Attributes.ItemOf("RNoIndex")
         If Not IsNothing(LRNoIndex) Then
             ' An index part is appended after a dot, padded by the "Index" breakdown.
             result = String.Format("{0}.{1}", _
@@ -87,7 +87,7 @@ Class clsItemCache
         Do While Not IsNothing(LNodeBOQCtgy)
             i = i + 1
             Dim LOzBoqCtgy As String
-            LOzBoqCtgy = FormatOzPart(LNodeBOQCtgy.Attributes.Item("RNoPart").InnerText, _
+            LOzBoqCtgy = FormatOzPart(LNodeBOQCtgy.Attributes.ItemOf("RNoPart").InnerText, _
                                         GetBoQBkdn(i))
             result = result + LOzBoqCtgy + "."
             LNodeBOQCtgy = GetParentBoQCtgy(LNodeBOQCtgy)

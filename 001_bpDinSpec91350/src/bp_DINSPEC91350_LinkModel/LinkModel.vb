@@ -352,4 +352,16 @@ Namespace bp_DINSPEC91350_LinkModel
     End Class
 
 
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("xsd", "2.0.50727.42"), _
+     System.SerializableAttribute(), _
+     System.Xml.Serialization.XmlTypeAttribute(AnonymousType:=True, _
+                                               [Namespace]:="http://www.buildingsmart.org/multi-model/LinkModel/2.0.0")> _
+    Public Enum LinkModel_TypeFormatVersion
+
+        '''<remarks/>
+        <System.Xml.Serialization.XmlEnumAttribute("2.0")> _
+        Item20
+    End Enum
+
 End Namespace

@@ -383,4 +383,183 @@ Namespace bp_DINSPec91350_MultiModel
         End Property
 
     End Class
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("xsd", "2.0.50727.42"), _
+     System.SerializableAttribute(), _
+     System.Diagnostics.DebuggerStepThroughAttribute(), _
+     System.ComponentModel.DesignerCategoryAttribute("code"), _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://www.buildingsmart.org/multi-model/MMContainer/2.0.0")> _
+    Public Class DataRessource_Type
+
+        Private idField As String
+
+        Private locationField As String
+
+        '''<remarks/>
+        <System.Xml.Serialization.XmlAttributeAttribute()> _
+        Public Property id() As String
+            Get
+                Return Me.idField
+            End Get
+            Set(value As String)
+                Me.idField = value
+            End Set
+        End Property
+
+        '''<remarks/>
+        <System.Xml.Serialization.XmlAttributeAttribute(DataType:="anyURI")> _
+        Public Property location() As String
+            Get
+                Return Me.locationField
+            End Get
+            Set(value As String)
+                Me.locationField = value
+            End Set
+        End Property
+    End Class
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("xsd", "2.0.50727.42"), _
+     System.SerializableAttribute(), _
+     System.Diagnostics.DebuggerStepThroughAttribute(), _
+     System.ComponentModel.DesignerCategoryAttribute("code"), _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://www.buildingsmart.org/multi-model/MMContainer/2.0.0")> _
+    Public Class LinkModel_Type
+        Inherits MetaData_Type
+
+        Private linkedModelField() As String
+
+        Private locationField As String
+
+        '''<remarks/>
+        Public Function IsLinkedModel(AApplModelId As String) As Boolean
+            IsLinkedModel = Not IsNothing(Me.LinkedModel) AndAlso Me.LinkedModel.Contains(AApplModelId)
+        End Function
+
+        '''<remarks/>
+        Public Function GetLinkedApplModelId(AApplModelId As String) As String
+            ' The other id of a two-ended link that holds AApplModelId, otherwise empty.
+            GetLinkedApplModelId = String.Empty
+            If Not IsNothing(Me.LinkedModel) AndAlso Me.LinkedModel.Count = 2 Then
+                If Me.LinkedModel(0) = AApplModelId Then GetLinkedApplModelId = Me.LinkedModel(1)
+                If Me.LinkedModel(1) = AApplModelId Then GetLinkedApplModelId = Me.LinkedModel(0)
+            End If
+        End Function
+
+        '''<remarks/>
+        <System.Xml.Serialization.XmlElementAttribute("LinkedModel")> _
+        Public Property LinkedModel() As String()
+            Get
+                Return Me.linkedModelField
+            End Get
+            Set(value As String())
+                Me.linkedModelField = value
+            End Set
+        End Property
+
+        '''<remarks/>
+        <System.Xml.Serialization.XmlAttributeAttribute(DataType:="anyURI")> _
+        Public Property location() As String
+            Get
+                Return Me.locationField
+            End Get
+            Set(value As String)
+                Me.locationField = value
+            End Set
+        End Property
+    End Class
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("xsd", "2.0.50727.42"), _
+     System.SerializableAttribute(), _
+     System.Diagnostics.DebuggerStepThroughAttribute(), _
+     System.ComponentModel.DesignerCategoryAttribute("code"), _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://www.buildingsmart.org/multi-model/MMContainer/2.0.0")> _
+    Public Class Meta_Type
+
+        Private keyField As String
+
+        Private valueField As String
+
+        Private tField As String
+
+        '''<remarks/>
+        Public Sub New()
+            MyBase.New()
+            Me.tField = "xs:string"
+        End Sub
+
+        '''<remarks/>
+        <System.Xml.Serialization.XmlAttributeAttribute()> _
+        Public Property key() As String
+            Get
+                Return Me.keyField
+            End Get
+            Set(value As String)
+                Me.keyField = value
+            End Set
+        End Property
+
+        '''<remarks/>
+        <System.Xml.Serialization.XmlAttributeAttribute()> _
+        Public Property value() As String
+            Get
+                Return Me.valueField
+            End Get
+            Set(value As String)
+                Me.valueField = value
+            End Set
+        End Property
+
+        '''<remarks/>
+        <System.Xml.Serialization.XmlAttributeAttribute(), _
+         System.ComponentModel.DefaultValueAttribute("xs:string")> _
+        Public Property t() As String
+            Get
+                Return Me.tField
+            End Get
+            Set(value As String)
+                Me.tField = value
+            End Set
+        End Property
+    End Class
+
+    '''<remarks/>
+    <System.Xml.Serialization.XmlIncludeAttribute(GetType(LinkModel_Type)), _
+     System.Xml.Serialization.XmlIncludeAttribute(GetType(ModelData_Type)), _
+     System.Xml.Serialization.XmlIncludeAttribute(GetType(ApplicationModel_Type)), _
+     System.Xml.Serialization.XmlIncludeAttribute(GetType(MultiModel_Type)), _
+     System.CodeDom.Compiler.GeneratedCodeAttribute("xsd", "2.0.50727.42"), _
+     System.SerializableAttribute(), _
+     System.Diagnostics.DebuggerStepThroughAttribute(), _
+     System.ComponentModel.DesignerCategoryAttribute("code"), _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://www.buildingsmart.org/multi-model/MMContainer/2.0.0")> _
+    Public MustInherit Class MetaData_Type
+
+        Private metaDataField() As Meta_Type
+
+        '''<remarks/>
+        <System.Xml.Serialization.XmlArrayItemAttribute("Meta", IsNullable:=False)> _
+        Public Property MetaData() As Meta_Type()
+            Get
+                Return Me.metaDataField
+            End Get
+            Set(value As Meta_Type())
+                Me.metaDataField = value
+            End Set
+        End Property
+    End Class
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("xsd", "2.0.50727.42"), _
+     System.SerializableAttribute(), _
+     System.Xml.Serialization.XmlTypeAttribute(AnonymousType:=True, _
+                                               [Namespace]:="http://www.buildingsmart.org/multi-model/MMContainer/2.0.0")> _
+    Public Enum MultiModel_TypeFormatVersion
+
+        '''<remarks/>
+        <System.Xml.Serialization.XmlEnumAttribute("2.0")> _
+        Item20
+    End Enum
 End Namespace
