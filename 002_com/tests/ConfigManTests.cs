@@ -18,14 +18,6 @@ namespace ConfigMan.Tests
 
         private string Ini => Path.Combine(_dir, "ConfigMan.ini");
 
-        static ConfigManTests()
-        {
-            // xunit may load a shadow copy of the program; Mono looks for libkernel32.so beside it.
-            string shadow = Path.Combine(Path.GetDirectoryName(typeof(ConfigService).Assembly.Location), "libkernel32.so");
-            if (!File.Exists(shadow))
-                File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "libkernel32.so"), shadow);
-        }
-
         public void Dispose()
         {
             foreach (Form form in Application.OpenForms.Cast<Form>().Where(form => form is frmConfigMan || form is frmAddConfig).ToArray())

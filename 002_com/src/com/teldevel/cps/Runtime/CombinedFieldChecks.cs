@@ -6,7 +6,7 @@ namespace com.teldevel.cps.Runtime
         {
             // Slot 4 must hold 4 aligned bytes and slot 6 two aligned bytes, matching the uint32
             // and uint16 fields.
-            return verifier.ROenf4yK9oYhRR8A3Lin1U(tablePosition) && verifier.KGOSAgaMFR_OSuG2P(tablePosition, 4, 4ul, 4ul, false) && verifier.KGOSAgaMFR_OSuG2P(tablePosition, 6, 2ul, 2ul, false) && verifier.zjgoXhyCOkzjFo5cMIta(tablePosition);
+            return verifier.VerifyTableStart(tablePosition) && verifier.VerifyField(tablePosition, 4, 4ul, 4ul, false) && verifier.VerifyField(tablePosition, 6, 2ul, 2ul, false) && verifier.VerifyTableEnd(tablePosition);
         }
     }
 }

@@ -5,7 +5,7 @@ namespace com.teldevel.cps.Runtime
         public static bool IsValidCompactByteField(RecordReader verifier, uint tablePosition)
         {
             // One-byte field at slot 4 with alignment 1; false marks it not required.
-            return verifier.ROenf4yK9oYhRR8A3Lin1U(tablePosition) && verifier.KGOSAgaMFR_OSuG2P(tablePosition, 4, 1ul, 1ul, false) && verifier.zjgoXhyCOkzjFo5cMIta(tablePosition);
+            return verifier.VerifyTableStart(tablePosition) && verifier.VerifyField(tablePosition, 4, 1ul, 1ul, false) && verifier.VerifyTableEnd(tablePosition);
         }
     }
 }

@@ -8,7 +8,7 @@ namespace com.teldevel.cps.Runtime
         /// </summary>
         public static bool IsValidInt32Field(RecordReader verifier, uint tablePosition)
         {
-            return verifier.ROenf4yK9oYhRR8A3Lin1U(tablePosition) && verifier.KGOSAgaMFR_OSuG2P(tablePosition, 4, 4ul, 4ul, false) && verifier.zjgoXhyCOkzjFo5cMIta(tablePosition);
+            return verifier.VerifyTableStart(tablePosition) && verifier.VerifyField(tablePosition, 4, 4ul, 4ul, false) && verifier.VerifyTableEnd(tablePosition);
         }
     }
 }

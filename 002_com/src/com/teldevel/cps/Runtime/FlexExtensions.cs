@@ -94,17 +94,17 @@ namespace com.teldevel.cps.Runtime
             return dispatcher.Send<StatusResult>(request).Result();
         }
         /// <summary>
-        /// The session runs inside MemoryMover.Move through CodeMoveContext.OnMove. Success is read
-        /// back from the context, because Move returns only the moved value.
+        /// The session runs inside MemoryMover.ReadFiltered through CodeMoveContext.OnMove. Success is read
+        /// back from the context, because ReadFiltered returns only the moved value.
         /// </summary>
         public static uint InvokeCodeMoving<In, Out>(uint source, uint target, ref In input, ref Out output) where Out : struct
         {
             CodeMoveContext<In, Out> context = new CodeMoveContext<In, Out>();
             context.sourceAddress = source;
             context.targetAddress = target;
-            context.buffer = MemoryMover.Instance.ToBytes(input);
+            context.buffer = MemoryMover.Default.ToBytes(input);
             context.succeeded = false;
-            output = MemoryMover.Instance.Move<Out>(context.OnMove);
+            output = MemoryMover.Default.ReadFiltered<Out>(context.OnMove);
             if (!context.succeeded)
             {
                 // A failed session is raised as an exception rather than returned, so the return

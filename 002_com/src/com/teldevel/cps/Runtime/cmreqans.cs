@@ -32,16 +32,16 @@ namespace com.teldevel.cps.Runtime
         {
             // A zero slot offset means the field was not written, so the default is returned
             // instead of reading the buffer.
-            int o = this.storage.kTvyoLAP1XGSgn(4);
+            int o = this.storage.GetFieldOffset(4);
             // The stored int is returned as an offset as it stands, with no base added, so it is
             // only meaningful against the same buffer.
-            return o != 0 ? (ObjectOffset)this.storage.aly().wHcSkLEIA3xV(o + this.storage.Yt2qYmi3oxe5ORHC()) : default(ObjectOffset);
+            return o != 0 ? (ObjectOffset)this.storage.Buffer().ReadInt32(o + this.storage.Position()) : default(ObjectOffset);
         }
         public System.String Name()
         {
-            int o = this.storage.kTvyoLAP1XGSgn(6);
+            int o = this.storage.GetFieldOffset(6);
             // Returns null rather than an empty string when the name field is absent.
-            return o != 0 ? this.storage.wO7SVpcpT7wee1(o + this.storage.Yt2qYmi3oxe5ORHC()) : null;
+            return o != 0 ? this.storage.wO7SVpcpT7wee1(o + this.storage.Position()) : null;
         }
         public byte[] GetNameBytes()
         {
@@ -53,7 +53,7 @@ namespace com.teldevel.cps.Runtime
         }
         public RecordBuffer __n8014642f393d3639acecbc7b()
         {
-            return this.storage.aly();
+            return this.storage.Buffer();
         }
         public void Assign(int position, RecordBuffer buffer)
         {
@@ -72,26 +72,26 @@ namespace com.teldevel.cps.Runtime
         {
             // The root offset is read at the buffer's current position and added to it, giving the
             // absolute table start.
-            return record.Init(buffer.wHcSkLEIA3xV(buffer.ajr()) + buffer.ajr(), buffer);
+            return record.Init(buffer.ReadInt32(buffer.Position()) + buffer.Position(), buffer);
         }
-        public static void EnsureInitialized() { Diagnostics2.mIxxhXGKVmZVURnZ4YXP8fq447(); }
+        public static void EnsureInitialized() { Diagnostics2.EnsureCompatible(); }
         /// <summary>
         /// Returns false when Child was never written, because in-place mutation can only overwrite
         /// existing bytes and never adds a field.
         /// </summary>
-        public bool MutateChild(ObjectOffset child) { int o = this.storage.kTvyoLAP1XGSgn(4); if (o == 0) { return false; } else { this.storage.aly().P9K4VYLdptlC(o + this.storage.Yt2qYmi3oxe5ORHC(), (int)child); return true; } }
+        public bool MutateChild(ObjectOffset child) { int o = this.storage.GetFieldOffset(4); if (o == 0) { return false; } else { this.storage.Buffer().P9K4VYLdptlC(o + this.storage.Position(), (int)child); return true; } }
         public static RecordRef<Record> ToOffset(RecordWriter builder)
         {
-            return new RecordRef<Record>(builder.akh());
+            return new RecordRef<Record>(builder.EndTable());
         }
-        public static void StartRecord(RecordWriter builder) { builder.kvXl_4_7K997q4Jb(2); }
+        public static void StartRecord(RecordWriter builder) { builder.StartTable(2); }
         public static void AddChild(RecordWriter builder, ObjectOffset child) { builder.aka(0, (int)child, 0); }
-        public static void AddName(RecordWriter builder, StringOffset nameOffset) { builder.crEOOrJ6Adhf8bD(1, nameOffset.qiAEokJEI2d, 0); }
+        public static void AddName(RecordWriter builder, StringOffset nameOffset) { builder.AddOffset(1, nameOffset.qiAEokJEI2d, 0); }
         public static RecordRef<Record> CreateRecord(RecordWriter builder, ObjectOffset child, StringOffset nameOffset)
         {
             // Two field slots are reserved; AddChild and AddName use indexes 0 and 1, which must
             // stay below this count.
-            builder.kvXl_4_7K997q4Jb(2);
+            builder.StartTable(2);
             // The name string must already be built before the table is started, since strings
             // cannot be written while a table is open.
             Record.AddName(builder, nameOffset);

@@ -16,15 +16,15 @@ namespace com.teldevel.cps.Runtime
         }
         public System.Int32 Value()
         {
-            int o = this.storage.kTvyoLAP1XGSgn(4);
+            int o = this.storage.GetFieldOffset(4);
             // Missing field falls back to 0, matching the default of 0 passed to AddValue.
-            return o != 0 ? this.storage.aly().wHcSkLEIA3xV(o + this.storage.Yt2qYmi3oxe5ORHC()) : (int)0;
+            return o != 0 ? this.storage.Buffer().ReadInt32(o + this.storage.Position()) : (int)0;
         }
         /// <summary>
         /// Fails with false instead of writing when the field is absent, for example when 0 was the
         /// default and was left out.
         /// </summary>
-        public bool MutateValue(System.Int32 status) { int o = this.storage.kTvyoLAP1XGSgn(4); if (o == 0) { return false; } else { this.storage.aly().P9K4VYLdptlC(o + this.storage.Yt2qYmi3oxe5ORHC(), status); return true; } }
+        public bool MutateValue(System.Int32 status) { int o = this.storage.GetFieldOffset(4); if (o == 0) { return false; } else { this.storage.Buffer().P9K4VYLdptlC(o + this.storage.Position(), status); return true; } }
         public IntValue UnpackValue()
         {
             var _o = new IntValue();
@@ -33,7 +33,7 @@ namespace com.teldevel.cps.Runtime
         }
         public RecordBuffer __n8014642f393d3639acecbc7b()
         {
-            return this.storage.aly();
+            return this.storage.Buffer();
         }
         public void Assign(int position, RecordBuffer buffer)
         {
@@ -50,11 +50,11 @@ namespace com.teldevel.cps.Runtime
         }
         public static Int32Table ReadRootFrom(RecordBuffer buffer, Int32Table table)
         {
-            return table.InitInstance(buffer.wHcSkLEIA3xV(buffer.ajr()) + buffer.ajr(), buffer);
+            return table.InitInstance(buffer.ReadInt32(buffer.Position()) + buffer.Position(), buffer);
         }
-        public static void EnsureInitialized() { Diagnostics2.mIxxhXGKVmZVURnZ4YXP8fq447(); }
-        public static RecordRef<Int32Table> EndInt32Table(RecordWriter builder) { return new RecordRef<Int32Table>(builder.akh()); }
-        public static void StartInt32Table(RecordWriter builder) { builder.kvXl_4_7K997q4Jb(1); }
+        public static void EnsureInitialized() { Diagnostics2.EnsureCompatible(); }
+        public static RecordRef<Int32Table> EndInt32Table(RecordWriter builder) { return new RecordRef<Int32Table>(builder.EndTable()); }
+        public static void StartInt32Table(RecordWriter builder) { builder.StartTable(1); }
         /// <summary>
         /// The last argument is the default; a value equal to it may be omitted from the buffer,
         /// after which MutateValue returns false.
@@ -62,7 +62,7 @@ namespace com.teldevel.cps.Runtime
         public static void AddValue(RecordWriter builder, System.Int32 status) { builder.aka(0, status, 0); }
         public static RecordRef<Int32Table> CreateInt32Table(RecordWriter builder, System.Int32 status)
         {
-            builder.kvXl_4_7K997q4Jb(1);
+            builder.StartTable(1);
             Int32Table.AddValue(builder, status);
             return Int32Table.EndInt32Table(builder);
         }

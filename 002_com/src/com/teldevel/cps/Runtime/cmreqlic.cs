@@ -11,16 +11,16 @@ namespace com.teldevel.cps.Runtime
 
         public System.Boolean Flag()
         {
-            int o = this.storage.kTvyoLAP1XGSgn(4);
+            int o = this.storage.GetFieldOffset(4);
             // Nonzero test rather than equality with 1, so bytes other than 0 and 1 still count as
             // true.
-            return o != 0 ? 0!=this.storage.aly().R2XUMKLoh(o + this.storage.Yt2qYmi3oxe5ORHC()) : (bool)false;
+            return o != 0 ? 0!=this.storage.Buffer().ReadByte(o + this.storage.Position()) : (bool)false;
         }
         /// <summary>
         /// Writes 1 or 0 only; returns false if the flag was omitted, which is possible when it was
         /// built as false.
         /// </summary>
-        public bool MutateFlag(System.Boolean key) { int o = this.storage.kTvyoLAP1XGSgn(4); if (o == 0) { return false; } else { this.storage.aly().qhbLk4ak9(o + this.storage.Yt2qYmi3oxe5ORHC(), (byte)(key ? 1 : 0)); return true; } }
+        public bool MutateFlag(System.Boolean key) { int o = this.storage.GetFieldOffset(4); if (o == 0) { return false; } else { this.storage.Buffer().WriteByte(o + this.storage.Position(), (byte)(key ? 1 : 0)); return true; } }
         public BoolObject Unpack()
         {
             var _o = new BoolObject();
@@ -29,7 +29,7 @@ namespace com.teldevel.cps.Runtime
         }
         public RecordBuffer __n8014642f393d3639acecbc7b()
         {
-            return this.storage.aly();
+            return this.storage.Buffer();
         }
         public void Assign(int position, RecordBuffer buffer)
         {
@@ -46,22 +46,22 @@ namespace com.teldevel.cps.Runtime
         }
         public static BoolTable ReadRootFrom(RecordBuffer buffer, BoolTable table)
         {
-            return table.InitInstance(buffer.wHcSkLEIA3xV(buffer.ajr()) + buffer.ajr(), buffer);
+            return table.InitInstance(buffer.ReadInt32(buffer.Position()) + buffer.Position(), buffer);
         }
         public static RecordRef<BoolTable> CreateBoolTable(RecordWriter builder)
         {
-            return new RecordRef<BoolTable>(builder.akh());
+            return new RecordRef<BoolTable>(builder.EndTable());
         }
-        public static void EnsureInitialized() { Diagnostics2.mIxxhXGKVmZVURnZ4YXP8fq447(); }
-        public static void StartBoolTable(RecordWriter builder) { builder.kvXl_4_7K997q4Jb(1); }
+        public static void EnsureInitialized() { Diagnostics2.EnsureCompatible(); }
+        public static void StartBoolTable(RecordWriter builder) { builder.StartTable(1); }
         /// <summary>
         /// false is the default, so a false flag may not be stored and cannot later be mutated to
         /// true in place.
         /// </summary>
-        public static void AddFlag(RecordWriter builder, System.Boolean key) { builder.zRkshzegMqzOZ(0, key, false); }
+        public static void AddFlag(RecordWriter builder, System.Boolean key) { builder.AddBool(0, key, false); }
         public static RecordRef<BoolTable> CreateFromFlag(RecordWriter builder, System.Boolean key)
         {
-            builder.kvXl_4_7K997q4Jb(1);
+            builder.StartTable(1);
             BoolTable.AddFlag(builder, key);
             return BoolTable.CreateBoolTable(builder);
         }

@@ -11,13 +11,13 @@ namespace com.teldevel.cps.Runtime
 
         public System.Int32 Value()
         {
-            int o = this.storage.kTvyoLAP1XGSgn(4);
-            return o != 0 ? this.storage.aly().wHcSkLEIA3xV(o + this.storage.Yt2qYmi3oxe5ORHC()) : (int)0;
+            int o = this.storage.GetFieldOffset(4);
+            return o != 0 ? this.storage.Buffer().ReadInt32(o + this.storage.Position()) : (int)0;
         }
         /// <summary>
         /// Returns false without writing when the field is missing from the buffer.
         /// </summary>
-        public bool MutateValue(System.Int32 the_object_id) { int o = this.storage.kTvyoLAP1XGSgn(4); if (o == 0) { return false; } else { this.storage.aly().P9K4VYLdptlC(o + this.storage.Yt2qYmi3oxe5ORHC(), the_object_id); return true; } }
+        public bool MutateValue(System.Int32 the_object_id) { int o = this.storage.GetFieldOffset(4); if (o == 0) { return false; } else { this.storage.Buffer().P9K4VYLdptlC(o + this.storage.Position(), the_object_id); return true; } }
         public IntObject Unpack()
         {
             var _o = new IntObject();
@@ -26,7 +26,7 @@ namespace com.teldevel.cps.Runtime
         }
         public RecordBuffer __n8014642f393d3639acecbc7b()
         {
-            return this.storage.aly();
+            return this.storage.Buffer();
         }
         public void Assign(int position, RecordBuffer buffer)
         {
@@ -43,18 +43,18 @@ namespace com.teldevel.cps.Runtime
         }
         public static IntTable ReadRootFrom(RecordBuffer buffer, IntTable table)
         {
-            return table.InitInstance(buffer.wHcSkLEIA3xV(buffer.ajr()) + buffer.ajr(), buffer);
+            return table.InitInstance(buffer.ReadInt32(buffer.Position()) + buffer.Position(), buffer);
         }
-        public static void EnsureInitialized() { Diagnostics2.mIxxhXGKVmZVURnZ4YXP8fq447(); }
-        public static RecordRef<IntTable> EndTable(RecordWriter builder) { return new RecordRef<IntTable>(builder.akh()); }
-        public static void StartIntTable(RecordWriter builder) { builder.kvXl_4_7K997q4Jb(1); }
+        public static void EnsureInitialized() { Diagnostics2.EnsureCompatible(); }
+        public static RecordRef<IntTable> EndTable(RecordWriter builder) { return new RecordRef<IntTable>(builder.EndTable()); }
+        public static void StartIntTable(RecordWriter builder) { builder.StartTable(1); }
         /// <summary>
         /// Default 0 means an id of 0 may be left out of the buffer entirely.
         /// </summary>
         public static void AddInt(RecordWriter builder, System.Int32 the_object_id) { builder.aka(0, (int)the_object_id, 0); }
         public static RecordRef<IntTable> CreateIntTable(RecordWriter builder, System.Int32 the_object_id)
         {
-            builder.kvXl_4_7K997q4Jb(1);
+            builder.StartTable(1);
             IntTable.AddInt(builder, the_object_id);
             return IntTable.EndTable(builder);
         }

@@ -11,14 +11,14 @@ namespace com.teldevel.cps.Runtime
 
         public System.UInt32 Value()
         {
-            int o = this.storage.kTvyoLAP1XGSgn(4);
+            int o = this.storage.GetFieldOffset(4);
             // Read as unsigned, so values above int.MaxValue come back intact instead of negative.
-            return o != 0 ? this.storage.aly().wrR3Xesjw57QJ(o + this.storage.Yt2qYmi3oxe5ORHC()) : (uint)0;
+            return o != 0 ? this.storage.Buffer().ReadUInt32(o + this.storage.Position()) : (uint)0;
         }
         public System.UInt16 ShortValue()
         {
-            int o = this.storage.kTvyoLAP1XGSgn(6);
-            return o != 0 ? this.storage.aly().ajt(o + this.storage.Yt2qYmi3oxe5ORHC()) : (ushort)0;
+            int o = this.storage.GetFieldOffset(6);
+            return o != 0 ? this.storage.Buffer().ajt(o + this.storage.Position()) : (ushort)0;
         }
         public UintObject Unpack()
         {
@@ -28,7 +28,7 @@ namespace com.teldevel.cps.Runtime
         }
         public RecordBuffer __n8014642f393d3639acecbc7b()
         {
-            return this.storage.aly();
+            return this.storage.Buffer();
         }
         public void Assign(int position, RecordBuffer buffer)
         {
@@ -45,21 +45,21 @@ namespace com.teldevel.cps.Runtime
         }
         public static UintTable ReadRootFrom(RecordBuffer buffer, UintTable table)
         {
-            return table.InitInstance(buffer.wHcSkLEIA3xV(buffer.ajr()) + buffer.ajr(), buffer);
+            return table.InitInstance(buffer.ReadInt32(buffer.Position()) + buffer.Position(), buffer);
         }
-        public static void EnsureInitialized() { Diagnostics2.mIxxhXGKVmZVURnZ4YXP8fq447(); }
-        public static RecordRef<UintTable> EndUintTable(RecordWriter builder) { return new RecordRef<UintTable>(builder.akh()); }
+        public static void EnsureInitialized() { Diagnostics2.EnsureCompatible(); }
+        public static RecordRef<UintTable> EndUintTable(RecordWriter builder) { return new RecordRef<UintTable>(builder.EndTable()); }
         /// <summary>
         /// Two slots match the field indexes 0 and 1 used by AddUint and AddShort.
         /// </summary>
-        public static void StartUintTable(RecordWriter builder) { builder.kvXl_4_7K997q4Jb(2); }
-        public static void AddUint(RecordWriter builder, System.UInt32 signatureTemplateID) { builder.AHYDSZV_3jDkn(0, signatureTemplateID, 0); }
+        public static void StartUintTable(RecordWriter builder) { builder.StartTable(2); }
+        public static void AddUint(RecordWriter builder, System.UInt32 signatureTemplateID) { builder.AddUInt32(0, signatureTemplateID, 0); }
         public static void AddShort(RecordWriter builder, System.UInt16 mode) { builder.aPiJL8PmfdQkV9b(1, mode, 0); }
         public static RecordRef<UintTable> CreateUintTable(RecordWriter builder, System.UInt32 signatureTemplateID, System.UInt16 mode)
         {
             // The uint32 is added before the uint16, which can let the builder keep alignment
             // padding small; either order gives a valid table.
-            builder.kvXl_4_7K997q4Jb(2);
+            builder.StartTable(2);
             UintTable.AddUint(builder, signatureTemplateID);
             UintTable.AddShort(builder, mode);
             return UintTable.EndUintTable(builder);
@@ -78,8 +78,8 @@ namespace com.teldevel.cps.Runtime
         /// Each mutator checks only its own slot, so one field can be mutable while the other is
         /// absent and returns false.
         /// </summary>
-        public System.Boolean MutateUint(System.UInt32 signatureTemplateID) { int o = this.storage.kTvyoLAP1XGSgn(4); if (o == 0) { return false; } else { this.storage.aly().jnZCasriQPhLH(o + this.storage.Yt2qYmi3oxe5ORHC(), signatureTemplateID); return true; } }
-        public System.Boolean MutateShort(System.UInt16 mode) { int o = this.storage.kTvyoLAP1XGSgn(6); if (o == 0) { return false; } else { this.storage.aly().WVffn7IrDYVB4M6(o + this.storage.Yt2qYmi3oxe5ORHC(), mode); return true; } }
+        public System.Boolean MutateUint(System.UInt32 signatureTemplateID) { int o = this.storage.GetFieldOffset(4); if (o == 0) { return false; } else { this.storage.Buffer().WriteUInt32(o + this.storage.Position(), signatureTemplateID); return true; } }
+        public System.Boolean MutateShort(System.UInt16 mode) { int o = this.storage.GetFieldOffset(6); if (o == 0) { return false; } else { this.storage.Buffer().WVffn7IrDYVB4M6(o + this.storage.Position(), mode); return true; } }
     }
 
     internal class UintObject

@@ -11,13 +11,13 @@ namespace com.teldevel.cps.Runtime
 
         public System.Boolean Flag()
         {
-            int o = this.storage.kTvyoLAP1XGSgn(4);
-            return o != 0 ? 0!=this.storage.aly().R2XUMKLoh(o + this.storage.Yt2qYmi3oxe5ORHC()) : (bool)false;
+            int o = this.storage.GetFieldOffset(4);
+            return o != 0 ? 0!=this.storage.Buffer().ReadByte(o + this.storage.Position()) : (bool)false;
         }
         /// <summary>
         /// Returns false when the flag was left out, as happens for false with the false default.
         /// </summary>
-        public bool MutateFlag(System.Boolean isAdd) { int o = this.storage.kTvyoLAP1XGSgn(4); if (o == 0) { return false; } else { this.storage.aly().qhbLk4ak9(o + this.storage.Yt2qYmi3oxe5ORHC(), (byte)(isAdd ? 1 : 0)); return true; } }
+        public bool MutateFlag(System.Boolean isAdd) { int o = this.storage.GetFieldOffset(4); if (o == 0) { return false; } else { this.storage.Buffer().WriteByte(o + this.storage.Position(), (byte)(isAdd ? 1 : 0)); return true; } }
         public FlagObject Unpack()
         {
             var _o = new FlagObject();
@@ -26,7 +26,7 @@ namespace com.teldevel.cps.Runtime
         }
         public RecordBuffer __n8014642f393d3639acecbc7b()
         {
-            return this.storage.aly();
+            return this.storage.Buffer();
         }
         public void Assign(int position, RecordBuffer buffer)
         {
@@ -43,21 +43,21 @@ namespace com.teldevel.cps.Runtime
         }
         public static OptionalBoolTable ReadRootFrom(RecordBuffer buffer, OptionalBoolTable table)
         {
-            return table.InitInstance(buffer.wHcSkLEIA3xV(buffer.ajr()) + buffer.ajr(), buffer);
+            return table.InitInstance(buffer.ReadInt32(buffer.Position()) + buffer.Position(), buffer);
         }
-        public static void EnsureInitialized() { Diagnostics2.mIxxhXGKVmZVURnZ4YXP8fq447(); }
+        public static void EnsureInitialized() { Diagnostics2.EnsureCompatible(); }
         public static RecordRef<OptionalBoolTable> EndTable(RecordWriter builder)
         {
-            return new RecordRef<OptionalBoolTable>(builder.akh());
+            return new RecordRef<OptionalBoolTable>(builder.EndTable());
         }
-        public static void StartTable(RecordWriter builder) { builder.kvXl_4_7K997q4Jb(1); }
+        public static void StartTable(RecordWriter builder) { builder.StartTable(1); }
         /// <summary>
         /// Passing the default false lets the builder skip writing a false flag.
         /// </summary>
-        public static void AddFlag(RecordWriter builder, System.Boolean isAdd) { builder.zRkshzegMqzOZ(0, isAdd, false); }
+        public static void AddFlag(RecordWriter builder, System.Boolean isAdd) { builder.AddBool(0, isAdd, false); }
         public static RecordRef<OptionalBoolTable> CreateFromFlag(RecordWriter builder, System.Boolean isAdd)
         {
-            builder.kvXl_4_7K997q4Jb(1);
+            builder.StartTable(1);
             OptionalBoolTable.AddFlag(builder, isAdd);
             return OptionalBoolTable.EndTable(builder);
         }
