@@ -56,6 +56,13 @@ namespace Qualevia.Flex.ConfigurationManager
             InitializeComponent();
         }
 
+        /// <summary>
+        /// The boxes of paths 1 to 5 (path 1 is the base directory) and their browse buttons.
+        /// </summary>
+        private TextBox[] PathBoxes => new[] { txtBasisDirectory, txtPath2, txtPath3, txtPath4, txtPath5 };
+
+        private Button[] BrowseButtons => new[] { btnBrowse1, btnBrowse2, btnBrowse3, btnBrowse4, btnBrowse5 };
+
         private void frmConfigMan_Load(object sender, EventArgs e)
         {
             foreach (Configuration config in _service.Configurations)
@@ -81,9 +88,10 @@ namespace Qualevia.Flex.ConfigurationManager
 
         private void SetEditing(bool editing)
         {
-            foreach (TextBox box in new[] { txtName, txtDescription, txtBasisDirectory, txtPath2, txtPath3, txtPath4, txtPath5 })
+            txtName.ReadOnly = txtDescription.ReadOnly = !editing;
+            foreach (TextBox box in PathBoxes)
                 box.ReadOnly = !editing;
-            foreach (Button button in new[] { btnBrowse1, btnBrowse2, btnBrowse3, btnBrowse4, btnBrowse5 })
+            foreach (Button button in BrowseButtons)
                 button.Enabled = editing;
             mnuItemApply.Enabled = editing;
         }
@@ -99,7 +107,7 @@ namespace Qualevia.Flex.ConfigurationManager
         /// </summary>
         private void mnuItemApply_Click(object sender, EventArgs e)
         {
-            TextBox[] paths = { txtBasisDirectory, txtPath2, txtPath3, txtPath4, txtPath5 };
+            TextBox[] paths = PathBoxes;
             Label[] labels = { lblPath1, lblPath2, lblPath3, lblPath4, lblPath5 };
             for (int i = 0; i < paths.Length; i++)
                 if (paths[i].Text.Length > 0 && !ValidatePath(paths[i].Text))
@@ -120,7 +128,7 @@ namespace Qualevia.Flex.ConfigurationManager
 
         private void btnBrowse_Click(object sender, EventArgs e)
         {
-            TextBox box = new[] { txtBasisDirectory, txtPath2, txtPath3, txtPath4, txtPath5 }[Array.IndexOf(new[] { btnBrowse1, btnBrowse2, btnBrowse3, btnBrowse4, btnBrowse5 }, sender)];
+            TextBox box = PathBoxes[Array.IndexOf(BrowseButtons, sender)];
             using (FolderBrowserDialog dialog = new FolderBrowserDialog { SelectedPath = box.Text })
                 if (dialog.ShowDialog(this) == DialogResult.OK)
                     box.Text = dialog.SelectedPath;

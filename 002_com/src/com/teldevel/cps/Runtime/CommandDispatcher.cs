@@ -23,8 +23,6 @@ namespace com.teldevel.cps.Runtime
 
         private static readonly object instanceLock = new object();
 
-        private readonly NativeLibrary.LoadedLibrary library;
-
         private readonly DispatchCall call;
 
         private CommandDispatcher(NativeLibrary.LoadedLibrary library)
@@ -35,7 +33,6 @@ namespace com.teldevel.cps.Runtime
             }
             // The service stays loaded for the life of the process.
             library.MarkReleased();
-            this.library = library;
             call = library.GetDelegate<DispatchCall>("cps_dispatch");
         }
 

@@ -8,6 +8,15 @@ namespace com.teldevel.cps.Runtime
   internal partial struct MemoryMover
   {
     /// <summary>
+    /// The instance fields of t in the order GetRuntimeFields returns them, which is the order
+    /// GetStructLayout lays them out in.
+    /// </summary>
+    private static FieldInfo[] InstanceFields(Type t)
+    {
+      return System.Reflection.RuntimeReflectionExtensions.GetRuntimeFields(t).Where<FieldInfo>((Func<FieldInfo, bool>) (f => !f.IsStatic)).ToArray<FieldInfo>();
+    }
+
+    /// <summary>
     /// Lends f a block of T's aligned size, zeroed, and frees it when f returns.
     /// </summary>
     internal R lp<T, R>(Func<IntPtr, int, R> f)
@@ -32,7 +41,7 @@ namespace com.teldevel.cps.Runtime
     /// </summary>
     internal void ls(ref object d, IntPtr i, TypeLayout l)
     {
-      FieldInfo[] fields = System.Reflection.RuntimeReflectionExtensions.GetRuntimeFields(d.GetType()).Where<FieldInfo>((Func<FieldInfo, bool>) (f => !f.IsStatic)).ToArray<FieldInfo>();
+      FieldInfo[] fields = MemoryMover.InstanceFields(d.GetType());
       for (int k = 0; k < fields.Length; k++)
       {
         object value = fields[k].GetValue(d);
@@ -46,7 +55,7 @@ namespace com.teldevel.cps.Runtime
     /// </summary>
     internal void ld(object d, IntPtr i, TypeLayout l)
     {
-      FieldInfo[] fields = System.Reflection.RuntimeReflectionExtensions.GetRuntimeFields(d.GetType()).Where<FieldInfo>((Func<FieldInfo, bool>) (f => !f.IsStatic)).ToArray<FieldInfo>();
+      FieldInfo[] fields = MemoryMover.InstanceFields(d.GetType());
       for (int k = 0; k < fields.Length; k++)
         this.WritePrimitive(fields[k].GetValue(d), i + (int) l.children[k].Item2, l.children[k].Item1);
     }

@@ -202,7 +202,7 @@ namespace com.teldevel.cps.Runtime
     {
       TypeLayout applyIn = TypeLayout.CreateEmpty();
       byte pack = (byte) t.StructLayoutAttribute.Pack;
-      foreach (FieldInfo runtimeField in System.Reflection.RuntimeReflectionExtensions.GetRuntimeFields(t).Where<FieldInfo>((Func<FieldInfo, bool>) (f => !f.IsStatic)))
+      foreach (FieldInfo runtimeField in MemoryMover.InstanceFields(t))
       {
         TypeLayout c = this.GetLayout(runtimeField.FieldType);
         // Caps the field's alignment at the struct's Pack; a Pack of 0 leaves it unchanged.
