@@ -17,8 +17,10 @@ Public Class BIMLVContainer
 #Region " IDisposable Support "
     ' Dies wird von Visual Basic hinzugefügt, um die Dispose-Methode bereitzustellen.
     Protected Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
-        ' Only drops references, and only on the first call. The zip archive is not closed here.
+        ' Closes the zip archive and drops references, only on the first call.
         If Not _Disposed Then
+            If Not IsNothing(_ZipFile) Then _ZipFile.Close()
+            _ZipFile = Nothing
             _MultiModel = Nothing
             _LinkModels = Nothing
             _P3BConverter = Nothing
@@ -141,6 +143,7 @@ Public Class BIMLVContainer
 
     Public Function CloseMMC() As Boolean
         If Not IsNothing(ZipFile) Then
+            ZipFile.Close()
             ZipFile = Nothing
             _MultiModel = Nothing
             _LinkModels = Nothing
@@ -440,14 +443,21 @@ Public Class BIMLVContainer
 
     Private Sub SaveAsStream(AStream As Stream)
 
-        ' With a target stream, the current archive is closed and a new archive is built on that
-        ' stream. Without one, the archive opened earlier is written to, and it must then exist.
+        ' With a target stream, a new archive is built on that stream, the current archive's
+        ' entries are copied into it and the current archive is closed. Without one, the archive
+        ' opened earlier is written to, and it must then exist.
         If Not IsNothing(AStream) Then
+            Dim LNewZipFile As New C1ZipFile(AStream, True)
             If Not IsNothing(_ZipFile) Then
+                For Each LEntry As C1ZipEntry In _ZipFile.Entries
+                    Using LEntryStream As Stream = LEntry.OpenReader
+                        AddToZipFile(LNewZipFile, LEntryStream, LEntry.FileName)
+                    End Using
+                Next
                 _ZipFile.Close()
                 _ZipFile = Nothing
             End If
-            ZipFile = New C1ZipFile(AStream, True)
+            ZipFile = LNewZipFile
         End If
 
 #Region "Write ModelData"
@@ -553,6 +563,7 @@ Public Class BIMLVContainer
         Dim LMemStream As New MemoryStream
         If Not IsNothing(LStream) Then
             LStream.CopyTo(LMemStream)
+            LStream.Close()
             LMemStream.Position = 0
 
             ' The conversion works on the in-memory copy. Its position is reset again before
@@ -623,6 +634,7 @@ Public Class BIMLVContainer
         Dim LStream As Stream = GetStreamFromZipFile(ZipFile, AName)
         If Not IsNothing(LStream) Then
             LLinkModel = XMLDeSerialize(LStream, GetType(bp_DINSPEC91350_LinkModel.LinkModel_Type))
+            LStream.Close()
         End If
         Return LLinkModel
     End Function
@@ -650,6 +662,8 @@ Public Class BIMLVContainer
                 AddToZipFile(ZipFile, AFilename)
             End If
         Catch ex As Exception
+            ' A model added for a file that could not be packed is taken out again.
+            If Not IsNothing(LApplModel) Then MultiModel.ApplicationModels = MultiModel.ApplicationModels.Where(Function(LItem) LItem IsNot LApplModel).ToArray
             LApplModel = Nothing
         End Try
         Dim LOK As Boolean = Not IsNothing(LApplModel)
@@ -771,7 +785,7 @@ Public Class BIMLVContainer
 
             End If
 
-            LStream = Nothing
+            LStream.Close()
 
             LOK = Not IsNothing(_MultiModel)
         End If
@@ -823,7 +837,7 @@ Public Class BIMLVContainer
 
             End If
 
-            LStream = Nothing
+            LStream.Close()
 
             LOK = Not IsNothing(_MultiModel)
         End If
@@ -858,6 +872,7 @@ Public Class BIMLVContainer
 
         If Not IsNothing(LStream) Then
             LStream.CopyTo(LMemStream)
+            LStream.Close()
             LMemStream.Position = 0
 
             ' Files land directly in the temp folder under their entry name, and an existing file

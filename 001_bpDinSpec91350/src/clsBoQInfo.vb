@@ -103,9 +103,9 @@ Public Class clsBoQInfo
 
     Private Function NSManager(ByVal ADefault As String) As XmlNamespaceManager
         Dim retval As XmlNamespaceManager = Me.NsMgr
-        If Not retval.HasNamespace(ADefault) Then
-            ' Prefix x is bound once, to the root namespace of the first loaded document. Later
-            ' loads into the same Doc reuse that binding.
+        If Not retval.HasNamespace(ADefault) OrElse retval.LookupNamespace(ADefault) <> Me.Doc.DocumentElement.NamespaceURI Then
+            ' Prefix x is bound to the root namespace of the loaded document, and bound again when
+            ' a later load into the same Doc has another one.
             retval.AddNamespace(ADefault, Me.Doc.DocumentElement.NamespaceURI)
         End If
         Return retval
@@ -114,9 +114,9 @@ Public Class clsBoQInfo
     Private Function GetNode(ANode As XmlNode, AElementName As String) As XmlNode
         GetNode = Nothing
         Dim xmlNsMgr As XmlNamespaceManager = Me.NSManager("x")
-        ' The path starts with //, so it searches the whole document whatever ANode is. Name is
-        ' the first Name element anywhere, not only under BoQInfo.
-        Dim node = ANode.SelectSingleNode(String.Format("//x:{0}", AElementName), xmlNsMgr)
+        ' The path starts with .//, so it searches below ANode only: Name is the first Name
+        ' element under BoQInfo.
+        Dim node = ANode.SelectSingleNode(String.Format(".//x:{0}", AElementName), xmlNsMgr)
         If Not IsNothing(node) Then GetNode = node
     End Function
 

@@ -82,14 +82,15 @@ Class clsItemCache
         Dim LNodeBOQCtgy As XmlNode
         LNodeBOQCtgy = GetParentBoQCtgy(LItem)
         Dim i = 0
-        ' Walks upward from the item. The nearest category is written first and padded by the last
-        ' Lot/BoQLevel breakdown, the next by the one before it.
+        ' Walks upward from the item. Each category goes in front of the ones below it, so the
+        ' outermost comes first; the nearest is padded by the last Lot/BoQLevel breakdown, the next
+        ' by the one before it.
         Do While Not IsNothing(LNodeBOQCtgy)
             i = i + 1
             Dim LOzBoqCtgy As String
             LOzBoqCtgy = FormatOzPart(LNodeBOQCtgy.Attributes.ItemOf("RNoPart").InnerText, _
                                         GetBoQBkdn(i))
-            result = result + LOzBoqCtgy + "."
+            result = LOzBoqCtgy + "." + result
             LNodeBOQCtgy = GetParentBoQCtgy(LNodeBOQCtgy)
         Loop
 

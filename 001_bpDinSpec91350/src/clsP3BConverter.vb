@@ -209,10 +209,10 @@ Friend Class clsP3BConverter
 
             lVersion = GetFileVersion(lDrawingPath, lDrawingApp)
 
-            ' Or is used rather than OrElse, so every drawing is registered even after an earlier
-            ' one succeeded. The result becomes True once any drawing was added.
-            lResult = lResult Or _Owner.AddCadFileAsApplModelToMMC(lDrawingPath, lDrawingApp, lVersion, lID)
-            If lResult Then
+            ' Every drawing is tried, and only one that was added is linked and cached. The result
+            ' becomes True once any drawing was added.
+            If _Owner.AddCadFileAsApplModelToMMC(lDrawingPath, lDrawingApp, lVersion, lID) Then
+                lResult = True
                 ALinks.Add(lID)
                 ' The first entry per DrawingID wins, and only the file name of the path is kept
                 ' as location.
@@ -477,6 +477,7 @@ Friend Class clsP3BConverter
                                 lStream = _Owner.GetStreamFromZipFile(lLocation)
                                 If Not IsNothing(lStream) Then
                                     lStream.CopyTo(lFile)
+                                    lStream.Close()
 
                                     lDrawingCache = New clsP3BDrawingBuilder With {.BoQModelID = AApplModelId _
                                                                         , .BuildingModelID = lBuildingModelID _
@@ -620,6 +621,7 @@ Friend Class clsP3BConverter
                                 lStream = _Owner.GetStreamFromZipFile(lLocalPath)
                                 If Not IsNothing(lStream) Then
                                     lStream.CopyTo(lFile)
+                                    lStream.Close()
 
                                     lNode.InnerText = lTargetPath
                                 End If

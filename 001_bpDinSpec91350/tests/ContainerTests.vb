@@ -74,7 +74,7 @@ Public Class ContainerTests
 
     ' A container as another program writes it: a plain bill at ALocation, one IFC model and one
     ' link model tying the bill's element AElementId to the wall WALL-1.
-    Private Function MakeForeignContainer(ALocation As String, ALinkedElement As String, AElementId As String) As String
+    Private Function MakeForeignContainer(ALocation As String, ALinkedElement As String, AElementId As String, Optional ABill As String = Nothing) As String
         Dim LFile As String = Path.Combine(_Dir, "foreign.mmc")
         Dim LEntries As New Dictionary(Of String, String) From {
             {"MultiModel.xml", String.Format("<MultiModel xmlns=""http://www.buildingsmart.org/multi-model/MMContainer/2.0.0""><ApplicationModels>" &
@@ -84,7 +84,7 @@ Public Class ContainerTests
                 "</ApplicationModels><LinkModels><LinkModel location=""Links_1.xml""><LinkedModel>M1</LinkedModel><LinkedModel>M2</LinkedModel></LinkModel></LinkModels></MultiModel>",
                 ALocation, ALinkedElement)},
             {"Links_1.xml", "<LinkModel xmlns=""http://www.buildingsmart.org/multi-model/LinkModel/2.0.0""><Link><Relatum id=""" & AElementId & """ m=""M1"" /><Relatum id=""WALL-1"" m=""M2"" /></Link></LinkModel>"},
-            {ALocation, String.Format(CS_Gaeb, 2, "", "", CS_PlainSplit, "")},
+            {ALocation, If(ABill, String.Format(CS_Gaeb, 2, "", "", CS_PlainSplit, ""))},
             {"house.ifc", "FILE_SCHEMA(('IFC2X3'));"}}
         Using LArchive As New ZipArchive(File.Create(LFile), ZipArchiveMode.Create)
             For Each LEntry In LEntries
@@ -100,6 +100,17 @@ Public Class ContainerTests
         Dim LDoc As New XmlDocument
         LDoc.Load(AFile)
         Return LDoc
+    End Function
+
+    ' The building element that handing back links to the bill's only item, found by its OZ.
+    Private Function HandBackLinkedElement(AElementId As String, Optional ABill As String = Nothing) As String
+        Dim LModels As String = Path.Combine(_Dir, "models")
+        Assert.True(OpenContainer(MakeForeignContainer("bill.x86", "Item", AElementId, ABill)).GetGaebXMLFileFromMMC("bill.x86", LModels))
+        Dim LDoc As XmlDocument = LoadXml(Path.Combine(LModels, "bill.x86"))
+        Dim LNs As New XmlNamespaceManager(LDoc.NameTable)
+        LNs.AddNamespace("x", LDoc.DocumentElement.NamespaceURI)
+        LNs.AddNamespace("P3B", "P3B")
+        Return LDoc.SelectSingleNode("//x:Item/x:QtySplit[x:Qty='0']/P3B:LinkInfo/P3B:CadElemKey", LNs).InnerText
     End Function
 #End Region
 
@@ -220,15 +231,39 @@ Public Class ContainerTests
     End Sub
 
     <Fact>
-    Public Sub HandingBack_FindsItemsByOZPaddedFromBoQBkdn()
-        Dim LModels As String = Path.Combine(_Dir, "models")
+    Public Sub Packing_SaveUnderAnotherNameKeepsThePackedFiles()
+        Dim LContainer As New BIMLVContainer
+        LContainer.CreateMMC(Path.Combine(_Dir, "c.mmc"))
+        Assert.True(LContainer.AddGaebXMLFileAsApplModelToMMC(WriteP3BBill(), "QtySplit", "CtlgCode"))
+        LContainer.SaveMMC(Path.Combine(_Dir, "copy.mmc"))
 
-        Assert.True(OpenContainer(MakeForeignContainer("bill.x86", "Item", "01.0001")).GetGaebXMLFileFromMMC("bill.x86", LModels))
-        Dim LDoc As XmlDocument = LoadXml(Path.Combine(LModels, "bill.x86"))
-        Dim LNs As New XmlNamespaceManager(LDoc.NameTable)
-        LNs.AddNamespace("x", LDoc.DocumentElement.NamespaceURI)
-        LNs.AddNamespace("P3B", "P3B")
-        Assert.Equal("WALL-1", LDoc.SelectSingleNode("//x:Item/x:QtySplit[x:Qty='0']/P3B:LinkInfo/P3B:CadElemKey", LNs).InnerText)
+        Assert.Equal({"Links_1.xml", "Links_2.xml", "MultiModel.xml", "bill.x86", "house.ifc", "house.rvt"}, ReadEntries(Path.Combine(_Dir, "copy.mmc")).Keys.OrderBy(Function(LKey) LKey, StringComparer.Ordinal))
+    End Sub
+
+    <Fact>
+    Public Sub Packing_DrawingThatCannotBePackedIsNeitherModelNorLink()
+        Dim LBill As String = WriteP3BBill()
+        File.WriteAllText(LBill, File.ReadAllText(LBill).Replace("<P3B:DrawingApp>Revit<", "<P3B:DrawingApp>DWG<"))
+        File.Delete(Path.Combine(_Dir, "house.rvt"))
+        Dim LEntries = ReadEntries(MakeContainer(LBill))
+
+        Assert.Equal({"Links_1.xml", "MultiModel.xml", "bill.x86", "house.ifc"}, LEntries.Keys.OrderBy(Function(LKey) LKey, StringComparer.Ordinal))
+        Assert.DoesNotContain("house.rvt", LEntries("MultiModel.xml"))
+        Assert.DoesNotContain("E2", LEntries("Links_1.xml"))
+    End Sub
+
+    <Fact>
+    Public Sub HandingBack_FindsItemsByOZPaddedFromBoQBkdn()
+        Assert.Equal("WALL-1", HandBackLinkedElement("01.0001"))
+    End Sub
+
+    <Fact>
+    Public Sub HandingBack_FindsNestedItemsByOZOutermostFirst()
+        Dim LBill As String = String.Format(CS_Gaeb, 2, "", "", CS_PlainSplit, "").
+            Replace("<BoQBkdn><Type>BoQLevel", "<BoQBkdn><Type>Lot</Type><Length>1</Length></BoQBkdn><BoQBkdn><Type>BoQLevel").
+            Replace("<Itemlist>", "<BoQCtgy RNoPart=""2""><BoQBody><Itemlist>").Replace("</Itemlist>", "</Itemlist></BoQBody></BoQCtgy>")
+
+        Assert.Equal("WALL-1", HandBackLinkedElement("1.02.0001", LBill))
     End Sub
 
     <Fact>

@@ -1,4 +1,4 @@
-' Stand-in for the C1.C1Zip zip archive classes (C1ZipFile, its Entries, an entry's OpenReader) that
+' Stand-in for the C1.C1Zip zip archive classes (C1ZipFile, its Entries, an entry's FileName and OpenReader) that
 ' BIMLVContainer calls. The entries are held in memory and read and written by System.IO.Compression.
 Namespace C1.C1Zip
 
@@ -113,7 +113,7 @@ Namespace C1.C1Zip
 
     Public Class C1ZipEntry
 
-        Friend ReadOnly FileName As String
+        Public ReadOnly FileName As String
         Friend ReadOnly Data As Byte()
 
         Friend Sub New(AFileName As String, AData As Byte())
