@@ -21,6 +21,9 @@ namespace ConfigMan.Tests
         [StructLayout(LayoutKind.Sequential)]
         private struct Outer { public byte B; public Pair P; public ulong L; }
 
+        [StructLayout(LayoutKind.Sequential)]
+        private class Boxed { public int I; }
+
         [Fact]
         public void StartIsRefusedWithMessageAndExitCode1()
         {
@@ -102,6 +105,12 @@ namespace ConfigMan.Tests
             });
             Assert.Equal(value, read);
             Assert.Equal(default(Outer), MemoryMover.Default.ReadFiltered<Outer>((pos, size) => false));
+        }
+
+        [Fact]
+        public void StructBufferPassesOnAValueThatCannotBeMarshalled()
+        {
+            Assert.ThrowsAny<ArgumentException>(() => new NativeStructBuffer<Boxed>((Boxed)null!));
         }
     }
 }

@@ -21,8 +21,8 @@ namespace com.teldevel.cps.Runtime
         private bool ownsMemory;
 
         /// <summary>
-        /// If marshalling throws, the memory is freed and the exception is swallowed, so the object
-        /// may be left with a pointer that no longer refers to valid memory.
+        /// If marshalling throws, the memory is freed and the exception is passed on, so no object
+        /// is left without its memory.
         /// </summary>
         public NativeStructBuffer(T obj)
         {
@@ -34,6 +34,7 @@ namespace com.teldevel.cps.Runtime
             catch
             {
                 FreeMemory();
+                throw;
             }
         }
 
