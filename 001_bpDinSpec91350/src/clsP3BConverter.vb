@@ -13,7 +13,7 @@ Friend Class clsP3BConverter
 
     ''' <summary>
     ''' Maps a P3B DrawingID to the application model id and file name registered for that drawing.
-    ''' Entries persist across calls on the same instance.
+    ''' Drawing ids are numbered per document, so ConvertToMultiModel empties it for each one.
     ''' </summary>
     Private ReadOnly Property DrawingMapCache As Hashtable
         Get
@@ -129,6 +129,7 @@ Friend Class clsP3BConverter
 
         ' _Model must be set before ConvertQtySplits, because link conversion uses _Model.id.
         _Model = AModel
+        DrawingMapCache.Clear()
 
         llp3bLinks = New List(Of String)
         ' The link list starts with the BoQ model itself, followed by one id per drawing

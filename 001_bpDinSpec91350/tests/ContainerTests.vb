@@ -241,6 +241,18 @@ Public Class ContainerTests
     End Sub
 
     <Fact>
+    Public Sub Packing_SecondBillLinksItsOwnDrawingsOfTheSameIds()
+        Dim LBill As String = WriteP3BBill()
+        For Each LExt As String In {".ifc", ".rvt"}
+            File.Copy(Path.Combine(_Dir, "house" & LExt), Path.Combine(_Dir, "barn" & LExt))
+        Next
+        Dim LEntries = ReadEntries(MakeContainer(LBill, WriteFile("bill2.x86", File.ReadAllText(LBill).Replace("house.", "barn."))))
+
+        Assert.Contains("<Relatum id=""E1"" m=""M5"" />", LEntries("Links_3.xml"))
+        Assert.Contains("<Relatum id=""E2"" m=""M6"" />", LEntries("Links_4.xml"))
+    End Sub
+
+    <Fact>
     Public Sub Packing_DrawingThatCannotBePackedIsNeitherModelNorLink()
         Dim LBill As String = WriteP3BBill()
         File.WriteAllText(LBill, File.ReadAllText(LBill).Replace("<P3B:DrawingApp>Revit<", "<P3B:DrawingApp>DWG<"))
