@@ -19,10 +19,7 @@ Public Class BIMLVContainer
     Protected Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
         ' Closes the zip archive and drops references, only on the first call.
         If Not _Disposed Then
-            If Not IsNothing(_ZipFile) Then _ZipFile.Close()
-            _ZipFile = Nothing
-            _MultiModel = Nothing
-            _LinkModels = Nothing
+            Clear()
             _P3BConverter = Nothing
         End If
         _Disposed = True
@@ -143,10 +140,7 @@ Public Class BIMLVContainer
 
     Public Function CloseMMC() As Boolean
         If Not IsNothing(ZipFile) Then
-            ZipFile.Close()
-            ZipFile = Nothing
-            _MultiModel = Nothing
-            _LinkModels = Nothing
+            Clear()
             _P3BConverter = Nothing
         End If
         Return True
