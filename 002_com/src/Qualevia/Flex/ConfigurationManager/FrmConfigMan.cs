@@ -186,10 +186,7 @@ namespace Qualevia.Flex.ConfigurationManager
         /// </summary>
         private bool ValidatePath(string path)
         {
-            if (Directory.Exists(path))
-                return true;
-            else
-                return false;
+            return Directory.Exists(path);
         }
     }
 }
