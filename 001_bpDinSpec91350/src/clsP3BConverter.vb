@@ -336,7 +336,7 @@ Friend Class clsP3BConverter
         Dim lResult As Boolean = True
         Dim lLinkAssign As String
         Dim lCtlgBuilder As New clsCtlgBuilder
-        Dim lYanNode As XmlNode
+        Dim lDrawingIdNode As XmlNode
         Dim lDrawingInfo As clsDrawingMapCacheItem
         Dim lDrawingApplModelId As String
         Dim lCADElem As XmlNode
@@ -354,8 +354,8 @@ Friend Class clsP3BConverter
 
             lLinkAssign = lCtlgBuilder.InsertCtlgAssignForDrawing(ALinkInfo, AIndex)
 
-            lYanNode = ALinkInfo.SelectSingleNode("./P3B:DrawingID", ANSManager)
-            lDrawingInfo = GetDrawingCacheItem(AXMLDocument, ANSManager, lYanNode.InnerText)
+            lDrawingIdNode = ALinkInfo.SelectSingleNode("./P3B:DrawingID", ANSManager)
+            lDrawingInfo = GetDrawingCacheItem(AXMLDocument, ANSManager, lDrawingIdNode.InnerText)
             lDrawingApplModelId = lDrawingInfo.ID
 
             lCADElem = ALinkInfo.SelectSingleNode("./P3B:CadElemKey", ANSManager)
