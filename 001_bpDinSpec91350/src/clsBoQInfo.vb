@@ -64,11 +64,11 @@ Public Class clsBoQInfo
             Dim stream As New FileStream(AFilename, IO.FileMode.Open, IO.FileAccess.Read)
             Try
                 Me.Doc.Load(stream)
-                Dim nbild As XmlNode = Me.GetNode(Me.Doc, "BoQInfo")
-                If Not IsNothing(nbild) Then
+                Dim LBoQInfoNode As XmlNode = Me.GetNode(Me.Doc, "BoQInfo")
+                If Not IsNothing(LBoQInfoNode) Then
                     retval = True
-                    Me.Name = Me.GetNodeValue(nbild, "Name")
-                    Me.LblBoQ = Me.GetNodeValue(nbild, "LblBoQ")
+                    Me.Name = Me.GetNodeValue(LBoQInfoNode, "Name")
+                    Me.LblBoQ = Me.GetNodeValue(LBoQInfoNode, "LblBoQ")
                 End If
             Finally
                 ' Runs even when Load throws, so the file is released before the outer handler
