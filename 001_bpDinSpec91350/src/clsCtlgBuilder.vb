@@ -29,14 +29,14 @@ Friend Class clsCtlgBuilder
             If Not IsNothing(RefNode) Then
                 ' Only the first three names are used; adding an enum member does not add a
                 ' definition here.
-                Dim ctlgIDhar As String() = System.Enum.GetNames(GetType(clsGlobals.enumCtlgId))
+                Dim LCtlgIds As String() = System.Enum.GetNames(GetType(clsGlobals.enumCtlgId))
 
                 '   hier die Catalogues einfügen
-                RefNode = InsertCtlgDefinition(RefNode, ctlgIDhar(0), clsGlobals.CS_miscellaneous)
+                RefNode = InsertCtlgDefinition(RefNode, LCtlgIds(0), clsGlobals.CS_miscellaneous)
                 ' Each definition goes before the one just inserted, so the document order is
                 ' reversed: index 2, then 1, then 0, then ABeforNode.
-                RefNode = InsertCtlgDefinition(RefNode, ctlgIDhar(1), clsGlobals.CS_miscellaneous)
-                RefNode = InsertCtlgDefinition(RefNode, ctlgIDhar(2), clsGlobals.CS_miscellaneous)
+                RefNode = InsertCtlgDefinition(RefNode, LCtlgIds(1), clsGlobals.CS_miscellaneous)
+                RefNode = InsertCtlgDefinition(RefNode, LCtlgIds(2), clsGlobals.CS_miscellaneous)
             End If
         End If
     End Sub
