@@ -141,11 +141,11 @@ namespace ZalbeNor
         public string[] GetCmContainerList(CMWCleanup cleanupFlags = CMWCleanup.None)
         {
             // Get all CmBoxInfo of all allowed types
-            var cmSysEntryList = AccessSubsystem();
+            var cmSysEntry = AccessSubsystem();
             // The subsystem handle is only needed to enumerate boxes and is released right away.
             // Each box is then opened on its own handle.
-            var cmBoxInfoList = _cmApi.CmGetBoxes(cmSysEntryList, CmGetBoxesOption.AllPorts);
-            _cmApi.CmRelease(cmSysEntryList);
+            var cmBoxInfoList = _cmApi.CmGetBoxes(cmSysEntry, CmGetBoxesOption.AllPorts);
+            _cmApi.CmRelease(cmSysEntry);
 
             // Sort
             var containerSerialList = new SortedList<string, string>();
@@ -426,11 +426,11 @@ namespace ZalbeNor
         {
             // An unparsable or null-like serial turns into mask 0 and serial 0 in CmSerial instead
             // of throwing. The access then targets that pair.
-            var sysEntry = new CmSerial(serial!);
+            var cmSerial = new CmSerial(serial!);
             var ca2 = new CmAccess2
             {
-                BoxMask = sysEntry.Mask,
-                SerialNumber = sysEntry.Serial,
+                BoxMask = cmSerial.Mask,
+                SerialNumber = cmSerial.Serial,
             };
             ca2.Ctrl |= CmAccess.Option.Force;
             ca2.Ctrl |= CmAccess.Option.Convenient;
@@ -439,11 +439,11 @@ namespace ZalbeNor
 
         private HCMSysEntry AccessSubsystem()
         {
-            var caBuffer = new CmAccess2();
+            var ca2 = new CmAccess2();
             // Opening the subsystem rather than a box is what CmGetBoxes and CmExecuteRemoteUpdate
             // are given here.
-            caBuffer.Ctrl |= CmAccess.Option.Subsystem;
-            return _cmApi.CmAccess2(CodeMeter.CmAccessOption.Default, caBuffer);
+            ca2.Ctrl |= CmAccess.Option.Subsystem;
+            return _cmApi.CmAccess2(CodeMeter.CmAccessOption.Default, ca2);
         }
 
         private bool CheckAndRemoveCmContainer(string containerSerial, CMWCleanup cleanupFlags, CmBoxStatus.Flags statusFlags)
