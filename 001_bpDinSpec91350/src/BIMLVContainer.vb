@@ -549,9 +549,9 @@ Public Class BIMLVContainer
     ''' <summary>
     ''' The caller gets a temp file path. The caller owns that file and must move or delete it.
     ''' </summary>
-    Private Function GetGaebXMLFileAsP3BFile(LItem As ApplicationModel_Type, ByRef AFilename As String, ByRef AIsLocal As Boolean) As Boolean
+    Private Function GetGaebXMLFileAsP3BFile(AItem As ApplicationModel_Type, ByRef AFilename As String, ByRef AIsLocal As Boolean) As Boolean
         Dim LOK As Boolean = False
-        Dim LFilename As String = GetDataResourceLocation(LItem)
+        Dim LFilename As String = GetDataResourceLocation(AItem)
         Dim LStream As Stream = GetStreamFromZipFile(ZipFile, LFilename)
 
         Dim LMemStream As New MemoryStream
@@ -562,7 +562,7 @@ Public Class BIMLVContainer
 
             ' The conversion works on the in-memory copy. Its position is reset again before
             ' writing because the conversion may move it.
-            If ConvertToP3B(LItem.id, LMemStream, AIsLocal) Then
+            If ConvertToP3B(AItem.id, LMemStream, AIsLocal) Then
 
                 ' GetTempFileName creates an empty .tmp file. It is deleted and the extension is
                 ' replaced with the original one, so the file written has a different name.
@@ -584,15 +584,15 @@ Public Class BIMLVContainer
         Return LOK
     End Function
 
-    Private Function GetDataResourceLocation(LItem As ApplicationModel_Type) As String
+    Private Function GetDataResourceLocation(AItem As ApplicationModel_Type) As String
         Dim LFilename As String = String.Empty
         ' Returns empty unless there is exactly one ModelData with exactly one DataResource. An
         ' empty name finds no zip entry, so the item is skipped by callers.
-        If LItem.ModelData.Count = 1 Then
-            If LItem.ModelData(0).DataRessource.Count = 1 Then
+        If AItem.ModelData.Count = 1 Then
+            If AItem.ModelData(0).DataRessource.Count = 1 Then
                 ' Locations may be percent-encoded. For example, "a%20b.x86" becomes "a b.x86",
                 ' which is the zip entry name.
-                LFilename = System.Uri.UnescapeDataString(LItem.ModelData(0).DataRessource(0).location)
+                LFilename = System.Uri.UnescapeDataString(AItem.ModelData(0).DataRessource(0).location)
             End If
         End If
         Return LFilename
@@ -786,22 +786,22 @@ Public Class BIMLVContainer
         Return LOK
     End Function
 
-    Private Function IsApplModelGaebXMLFile(LItem As ApplicationModel_Type) As Boolean
+    Private Function IsApplModelGaebXMLFile(AItem As ApplicationModel_Type) As Boolean
         Dim LOK As Boolean = False
-        If LItem.modelType = CS_ModelType_BOQ Then
-            If LItem.ModelData.Count = 1 Then
-                LOK = LItem.ModelData(0).formatType = CS_FormatType_GXML
+        If AItem.modelType = CS_ModelType_BOQ Then
+            If AItem.ModelData.Count = 1 Then
+                LOK = AItem.ModelData(0).formatType = CS_FormatType_GXML
             End If
         End If
         Return LOK
     End Function
 
-    Private Function IsApplModelBuildingFile(LItem As ApplicationModel_Type) As Boolean
+    Private Function IsApplModelBuildingFile(AItem As ApplicationModel_Type) As Boolean
         Dim LOK As Boolean = False
-        If LItem.modelType = CS_ModelType_CAD Then
-            If LItem.ModelData.Count = 1 Then
+        If AItem.modelType = CS_ModelType_CAD Then
+            If AItem.ModelData.Count = 1 Then
                 ' Only IFC and Revit models count as building files.
-                LOK = Array.IndexOf({CS_FormatType_IFC, CS_FormatType_REVIT}, LItem.ModelData(0).formatType) > -1
+                LOK = Array.IndexOf({CS_FormatType_IFC, CS_FormatType_REVIT}, AItem.ModelData(0).formatType) > -1
             End If
         End If
         Return LOK
@@ -853,9 +853,9 @@ Public Class BIMLVContainer
         Return LStream
     End Function
 
-    Private Function GetFileFromItem(LItem As ApplicationModel_Type, ByRef AFilename As String) As Boolean
+    Private Function GetFileFromItem(AItem As ApplicationModel_Type, ByRef AFilename As String) As Boolean
         Dim LOK As Boolean = False
-        Dim LFilename As String = GetDataResourceLocation(LItem)
+        Dim LFilename As String = GetDataResourceLocation(AItem)
 
         ' GetDataResourceLocation liefert die Quelldatei im ZIP-Container. 
         Dim LStream As Stream = GetStreamFromZipFile(ZipFile, LFilename)

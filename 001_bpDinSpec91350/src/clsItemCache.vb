@@ -76,11 +76,11 @@ Class clsItemCache
         Return result
     End Function
 
-    Private Function GetBoqCtgyOz(ByVal LItem As XmlNode) As String
+    Private Function GetBoqCtgyOz(ByVal AItem As XmlNode) As String
         Dim result As String = ""
 
         Dim LNodeBOQCtgy As XmlNode
-        LNodeBOQCtgy = GetParentBoQCtgy(LItem)
+        LNodeBOQCtgy = GetParentBoQCtgy(AItem)
         Dim i = 0
         ' Walks upward from the item. Each category goes in front of the ones below it, so the
         ' outermost comes first; the nearest is padded by the last Lot/BoQLevel breakdown, the next

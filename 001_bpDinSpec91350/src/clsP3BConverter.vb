@@ -667,7 +667,7 @@ Friend Class clsP3BConverter
         Return lResult
     End Function
 
-    Private Function InsertP3BLinkInfos(ByVal AXmlDocument As Xml.XmlDocument, ByVal LP3BDrawings As Hashtable) As Boolean
+    Private Function InsertP3BLinkInfos(ByVal AXmlDocument As Xml.XmlDocument, ByVal AP3BDrawings As Hashtable) As Boolean
         Dim lResult As Boolean = True
         Dim lP3BLinkInfoBuilder As clsP3BLinkInfoBuilder
         Dim lLinkModel As bp_DinSpec91350.bp_DINSPEC91350_LinkModel.LinkModel_Type
@@ -677,7 +677,7 @@ Friend Class clsP3BConverter
             lNSmgr = GetDefaultXmlNamespaceManager(AXmlDocument, "x")
             ' One item cache is shared by all drawings.
             lItemCache = GetItemCache(AXmlDocument)
-            For Each lEntry As Object In LP3BDrawings
+            For Each lEntry As Object In AP3BDrawings
                 Dim lDrawing As clsP3BDrawingBuilder = CType(lEntry.Value, clsP3BDrawingBuilder)
                 ' Drawings whose link model is not in LinkModels are skipped.
                 lLinkModel = CType(_Owner.LinkModels.Item(lDrawing.LinkModelLocation), bp_DinSpec91350.bp_DINSPEC91350_LinkModel.LinkModel_Type)

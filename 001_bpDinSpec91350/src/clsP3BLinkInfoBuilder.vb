@@ -115,14 +115,14 @@ Friend Class clsP3BLinkInfoBuilder
         Return result
     End Function
 
-    Private Function AddQtySplit(ByVal LOwnerNode As XmlNode, ByVal AQty As Integer) As XmlNode
+    Private Function AddQtySplit(ByVal AOwnerNode As XmlNode, ByVal AQty As Integer) As XmlNode
 
         Dim LQtySplitNode As XmlElement
         LQtySplitNode = Me.XMLDocument.CreateElement("QtySplit", XMLDocument.DocumentElement.NamespaceURI)
         LQtySplitNode.Attributes.RemoveAll()
         ' The split goes before the item's QU; when QU is absent, the reference is Nothing and the
         ' split is appended at the end.
-        LOwnerNode.InsertBefore(LQtySplitNode, LOwnerNode.SelectSingleNode("./x:QU", Me.NsMgr))
+        AOwnerNode.InsertBefore(LQtySplitNode, AOwnerNode.SelectSingleNode("./x:QU", Me.NsMgr))
 
         Dim LElement As XmlElement
         LElement = Me.XMLDocument.CreateElement("Qty", XMLDocument.DocumentElement.NamespaceURI)
