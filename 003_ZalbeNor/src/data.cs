@@ -445,27 +445,26 @@ namespace ZalbeNor
         /// <returns></returns>
         public CmContainerType GetCmContainerType()
         {
-            var ct = this;
             // The firm code check runs before the CmActId check. CmActId is then dereferenced with
             // "!", so a null value throws NullReferenceException, not the message below.
-            if (ct.FirmCode < 6000000)
+            if (FirmCode < 6000000)
                 throw new Exception("This sample does not support CmDongle and CmActLicense Firm Codes.");
-            if (ct.CmActId!.Length != 4)
+            if (CmActId!.Length != 4)
                 throw new Exception("cmactid does not have 4 digits.");
             // https://learn.microsoft.com/en-us/dotnet/api/system.string.equals?view=netcore-3.1#system-string-equals(system-string-system-stringcomparison)
-            if (ct.CmActId.Equals("1000"))
+            if (CmActId.Equals("1000"))
                 return CmContainerType.CmDongle;
             // Equality is checked before the StartsWith tests below. Without that order, "2zzz"
             // and "2yyy" would be classified as CmActLicense.
-            if (ct.CmActId.Equals("2zzz", StringComparison.CurrentCultureIgnoreCase))
+            if (CmActId.Equals("2zzz", StringComparison.CurrentCultureIgnoreCase))
                 return CmContainerType.CmCloudLiteContainer;
-            if (ct.CmActId.Equals("2yyy", StringComparison.CurrentCultureIgnoreCase))
+            if (CmActId.Equals("2yyy", StringComparison.CurrentCultureIgnoreCase))
                 return CmContainerType.CustomLicensing;
             // Any other four-character id starting with "2" counts as CmActLicense, and any
             // starting with "3" counts as CmCloudContainer. Other leading characters throw.
-            if (ct.CmActId.StartsWith("2"))
+            if (CmActId.StartsWith("2"))
                 return CmContainerType.CmActLicense;
-            if (ct.CmActId.StartsWith("3"))
+            if (CmActId.StartsWith("3"))
                 return CmContainerType.CmCloudContainer;
             throw new Exception("Unknown CmContainerType.");
         }
