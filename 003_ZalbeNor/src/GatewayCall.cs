@@ -1243,8 +1243,8 @@ namespace ZalbeNor
         private static void AddSessionToParameters(JsonLpSession session, ref List<KeyValuePair<string, string>> parameters)
         {
             parameters.Add(new KeyValuePair<string, string>("sessionid", Convert.ToString(session.Id)));
-            parameters.Add(new KeyValuePair<string, string>("sessionmail", Convert.ToString(session.Mail)));
-            parameters.Add(new KeyValuePair<string, string>("sessiontoken", Convert.ToString(session.Token)));
+            parameters.Add(new KeyValuePair<string, string>("sessionmail", session.Mail));
+            parameters.Add(new KeyValuePair<string, string>("sessiontoken", session.Token));
         }
 
         /// <summary>
@@ -1380,11 +1380,11 @@ namespace ZalbeNor
                 message = ex.Message;
                 return JsonReturnType.ServerNotFound;
             }
-            catch (Exception ex2)
+            catch (Exception ex)
             {
                 // Any failure not caught above copies its exception text into message and yields
                 // UnknownError. This includes a base URL that can't be parsed.
-                message = ex2.Message;
+                message = ex.Message;
                 return JsonReturnType.UnknownError;
             }
         }
