@@ -175,7 +175,6 @@ Public Class BIMLVContainer
         _BuildingModelPath = ATargetPath
 
         If Not IsNothing(_MultiModel) Then
-            Dim LPathList As New List(Of String)
             For Each LItem As ApplicationModel_Type In _MultiModel.ApplicationModels
 
                 If IsApplModelGaebXMLFile(LItem) Then
@@ -231,7 +230,6 @@ Public Class BIMLVContainer
     End Function
 
     Public Function GetP3BImportFile(ABuildingModelPath As String) As String
-        Dim LOK As Boolean = False
         Dim LPathArray() As String = Nothing
         Dim LImportFilePath As String = String.Empty
         If GetGaebXMLFilesFromMMC(LPathArray, ABuildingModelPath) Then
@@ -343,7 +341,6 @@ Public Class BIMLVContainer
     Public Function GetModelData(AFilename As String, ByRef AModelData As ModelData_Type) As Boolean
         Dim LOK As Boolean = False
         If Not IsNothing(_MultiModel) Then
-            Dim LFiles As New List(Of String)
             Dim LApplModel As ApplicationModel_Type = GetApplModel(AFilename)
             If Not IsNothing(LApplModel) Then
                 ' Only a model with exactly one ModelData yields data. Otherwise AModelData is
@@ -613,7 +610,6 @@ Public Class BIMLVContainer
 
     Private Function GetLinkedModels(AApplModelId As String) As bp_DINSPec91350_MultiModel.LinkModel_Type()
         Dim LLinkModels As New List(Of bp_DINSPec91350_MultiModel.LinkModel_Type)
-        Dim LFilename As String = String.Empty
         For Each LLinkModel As bp_DINSPec91350_MultiModel.LinkModel_Type In _MultiModel.LinkModels
 
             If LLinkModel.IsLinkedModel(AApplModelId) Then

@@ -280,7 +280,6 @@ Friend Class clsP3BConverter
         Dim lNSManager As Xml.XmlNamespaceManager
         Dim lLinkInfos As xml.XmlNodeList
         Dim lLinkInfo As XmlNode
-        Dim lLinkInfoDetermSgl As XmlNode
 
         lNSManager = New XmlNamespaceManager(AXMLDocument.NameTable)
         lNSManager.AddNamespace("P3B", "P3B")
@@ -292,7 +291,6 @@ Friend Class clsP3BConverter
         For Each lLinkInfo In lLinkInfos
             lResult = lResult Or ConvertLinkInfo(AXMLDocument, lLinkInfo, AIndex, lNSManager) 'gaeb::ctlgassign
         Next
-        lLinkInfoDetermSgl = AQtySplit.SelectSingleNode("./P3B:LinkInfo", lNSManager)
 
 
         Dim lQtyCalculationDetermSgl As XmlNode
@@ -585,7 +583,6 @@ Friend Class clsP3BConverter
 
     Public Function MakeLocalP3BGXMLVersion(ByVal AStream As Stream, ByRef AIsLocal As Boolean) As Boolean
         Dim lResult As Boolean = True
-        Dim lXMLContent As String
         Dim lXMLDocument As XmlDocument
         Dim lNamespaceManager As XmlNamespaceManager
         Dim lNodes As xml.XmlNodeList
@@ -597,8 +594,6 @@ Friend Class clsP3BConverter
         ' IsP3BGXMLVersion rewinds the stream, so Load starts at the beginning. This function
         ' always returns True.
         If IsP3BGXMLVersion(AStream) Then
-            lXMLContent = String.Empty
-
             lXMLDocument = New XmlDocument
             lXMLDocument.Load(AStream)
 

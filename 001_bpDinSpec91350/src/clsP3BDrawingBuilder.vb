@@ -69,9 +69,6 @@ Class clsP3BDrawingBuilder
 
     Public Function InsertAsP3BDrawing(ByVal AXMLDocument As XmlDocument, ByVal ABeforNode As XmlNode) As XmlNode
 
-        Dim NS As New XmlNamespaceManager(AXMLDocument.NameTable)
-        NS.AddNamespace("P3B", "P3B")
-
         Dim LDrawingNode As XmlElement
         ' No prefix is given, so the saved element declares xmlns="P3B" itself; AddAsP3BDrawing
         ' writes the same names with the P3B prefix instead.
@@ -104,9 +101,6 @@ Class clsP3BDrawingBuilder
     ''' AParentNode.
     ''' </summary>
     Public Function AddAsP3BDrawing(ByVal AXMLDocument As XmlDocument, ByVal AParentNode As XmlNode) As XmlNode
-
-        Dim NS As New XmlNamespaceManager(AXMLDocument.NameTable)
-        NS.AddNamespace("P3B", "P3B")
 
         Dim LDrawingNode As XmlElement
         LDrawingNode = AXMLDocument.CreateElement("P3B", "Drawing", "P3B")

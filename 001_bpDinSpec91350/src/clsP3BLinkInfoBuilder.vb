@@ -81,9 +81,6 @@ Friend Class clsP3BLinkInfoBuilder
 
     Private Sub AddP3BLinkToNode(ByVal AParentNode As XmlNode, ByVal ADrawingID As Integer, ByVal AElementID As String)
 
-        Dim NS As New XmlNamespaceManager(XMLDocument.NameTable)
-        NS.AddNamespace("P3B", "P3B")
-
         Dim LLinkInfoNode As XmlElement
         LLinkInfoNode = Me.XMLDocument.CreateElement("P3B", "LinkInfo", "P3B")
         LLinkInfoNode.Attributes.RemoveAll()

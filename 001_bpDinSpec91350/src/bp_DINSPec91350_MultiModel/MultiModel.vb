@@ -94,7 +94,6 @@ Namespace bp_DINSPec91350_MultiModel
         Public Function GetLinkedModels(AApplModelId As String) As LinkModel_Type()
             ' Returns an empty array when no link model matches. LinkModels must not be Nothing.
             Dim linked As New List(Of LinkModel_Type)
-            Dim relatumId As String = String.Empty
             For Each linkmodel As LinkModel_Type In Me.LinkModels
                 If linkmodel.IsLinkedModel(AApplModelId) Then linked.Add(linkmodel)
             Next
