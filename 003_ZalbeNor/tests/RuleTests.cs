@@ -5,7 +5,7 @@ using ZalbeNor.data;
 namespace ZalbeNor.Tests
 {
     /// <summary>
-    /// The rules the jobs rest on: reply mapping, form fields, converters and data rules.
+    /// The rules the calls rest on: reply mapping, form fields, converters and data rules.
     /// </summary>
     public class RuleTests
     {

@@ -3,14 +3,14 @@ using static ZalbeNor.CodeMeterWrapper;
 namespace ZalbeNor.Tests
 {
     /// <summary>
-    /// Jobs 11-16, each through its stand-in, which refuses.
+    /// Each part of the library through its stand-in, which refuses.
     /// </summary>
-    public class JobTests : IClassFixture<GatewayStandIn>
+    public class StandInTests : IClassFixture<GatewayStandIn>
     {
         private readonly GatewayCall _gateway;
         private readonly JsonLpSession _session = new JsonLpSession { Id = 7, Mail = "user@example.invalid", Token = "token" };
 
-        public JobTests(GatewayStandIn gateway)
+        public StandInTests(GatewayStandIn gateway)
         {
             _gateway = new GatewayCall(gateway.Url);
         }
@@ -23,7 +23,7 @@ namespace ZalbeNor.Tests
         }
 
         [Fact]
-        public void Job11_TicketAndLicenseInformation()
+        public void TicketAndLicenseInformation()
         {
             AssertRefused("doGetTicketInformation2.php", _gateway.GetTicketInformation("T-1", true, out var ticket), ticket);
             Assert.Null(ticket.Result);
@@ -32,7 +32,7 @@ namespace ZalbeNor.Tests
         }
 
         [Fact]
-        public void Job12_LicenseUpdates()
+        public void LicenseUpdates()
         {
             AssertRefused("doLicenseUpdate2.php", _gateway.DoActivation("T-1", 6000010, "ctx", "1", "3000", out var update), update);
             Assert.Null(update.Result);
@@ -41,7 +41,7 @@ namespace ZalbeNor.Tests
         }
 
         [Fact]
-        public void Job13_PortalSignInAndAccount()
+        public void PortalSignInAndAccount()
         {
             AssertRefused("doLpLogin.php", _gateway.LpLogin("user@example.invalid", "secret", out var login), login);
             Assert.Null(login.Result);
@@ -50,7 +50,7 @@ namespace ZalbeNor.Tests
         }
 
         [Fact]
-        public void Job14_PortalUsersGroupsAndTickets()
+        public void PortalUsersGroupsAndTickets()
         {
             AssertRefused("doLpGetUsers.php", _gateway.LpGetUsers(_session, 10, 0, out var users), users);
             Assert.Null(users.Result);
@@ -59,7 +59,7 @@ namespace ZalbeNor.Tests
         }
 
         [Fact]
-        public void Job15_PortalCloudContainers()
+        public void PortalCloudContainers()
         {
             AssertRefused("doLpGetUserCloudContainerSerial.php", _gateway.LpGetUserCloudContainerSerial(_session, out var serial), serial);
             Assert.Null(serial.Result);
@@ -67,7 +67,7 @@ namespace ZalbeNor.Tests
         }
 
         [Fact]
-        public void Job16_LocalContainersAreRefused()
+        public void LocalContainersAreRefused()
         {
             Assert.Equal("", new CodeMeterWrapper(6000010, 1).CmContainerSerial);
 
