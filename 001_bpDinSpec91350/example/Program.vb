@@ -14,7 +14,7 @@ Module Program
         Directory.CreateDirectory(LModelPath)
         Dim LContainer As New bp_DinSpec91350.BIMLVContainer
 
-        ' Jobs 1 and 2: create, add the bills (linked to quantity splits by their catalogue code), save.
+        ' Create, add the bills (linked to quantity splits by their catalogue code), save.
         If AArgs.Length > 2 Then
             LContainer.CreateMMC(LContainerFile)
             For LIndex As Integer = 2 To AArgs.Length - 1
@@ -23,14 +23,14 @@ Module Program
             LContainer.SaveMMC()
         End If
 
-        ' Jobs 7 and 3: open, extract the bills and the building models.
+        ' Open, extract the bills and the building models.
         Console.WriteLine("open {0}: {1}", LContainerFile, LContainer.OpenMMC(LContainerFile))
         Dim LBills() As String = {}
         Dim LFiles() As String = Nothing
         If LContainer.GetApplicationModel_BoQFiles(LBills) Then Console.WriteLine("bills: " & String.Join(", ", LBills))
         If LContainer.GetApplicationModel_BuildingModelFiles(LFiles) Then Console.WriteLine("building models: " & String.Join(", ", LFiles))
 
-        ' Jobs 4 and 6: linked models, model data, name and label of each bill.
+        ' Linked models, model data, name and label of each bill.
         For Each LBill As String In LBills
             Dim LName As String = Path.GetFileName(LBill)
             If LContainer.GetLinkedFiles(LName, LFiles) Then Console.WriteLine("{0} links to: {1}", LName, String.Join(", ", LFiles))
@@ -40,7 +40,7 @@ Module Program
             If LContainer.GetBoQInfo(LBill, LInfo) Then Console.WriteLine("{0}: name {1}, label {2}", LName, LInfo.Name, LInfo.LblBoQ)
         Next
 
-        ' Job 5: the bills as P3B files (import list: path|1|-1 when local), building models into the folder.
+        ' The bills as P3B files (import list: path|1|-1 when local), building models into the folder.
         Dim LImportFile As String = LContainer.GetP3BImportFile(LModelPath)
         If Not String.IsNullOrEmpty(LImportFile) Then Console.WriteLine("P3B import list {0}:{1}{2}", LImportFile, vbLf, File.ReadAllText(LImportFile))
         Console.WriteLine("models folder: " & String.Join(", ", Directory.GetFiles(LModelPath)))

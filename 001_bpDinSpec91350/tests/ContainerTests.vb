@@ -1,5 +1,5 @@
-' Jobs 1-7 of the container library through BIMLVContainer, as a COM client calls it, then the rules
-' they rest on. Every file is made in a temp folder.
+' The container library through BIMLVContainer, as a COM client calls it, then the rules its calls
+' rest on. Every file is made in a temp folder.
 Public Class ContainerTests
     Implements IDisposable
 
@@ -114,9 +114,9 @@ Public Class ContainerTests
     End Function
 #End Region
 
-#Region "Jobs"
+#Region "Calls"
     <Fact>
-    Public Sub Job1_P3BBillIsPackedWithItsModelsAndLinks()
+    Public Sub P3BBillIsPackedWithItsModelsAndLinks()
         Dim LEntries = ReadEntries(MakeContainer(WriteP3BBill()))
 
         Assert.Equal({"Links_1.xml", "Links_2.xml", "MultiModel.xml", "bill.x86", "house.ifc", "house.rvt"}, LEntries.Keys.OrderBy(Function(LKey) LKey, StringComparer.Ordinal))
@@ -127,7 +127,7 @@ Public Class ContainerTests
     End Sub
 
     <Fact>
-    Public Sub Job2_PlainBillOnlyRecordsItsModel()
+    Public Sub PlainBillOnlyRecordsItsModel()
         Dim LFile As String = MakeContainer(WriteFile("plain.x86", String.Format(CS_Gaeb, 2, "", "", "", "")))
 
         Assert.Equal({"MultiModel.xml"}, ReadEntries(LFile).Keys)
@@ -137,7 +137,7 @@ Public Class ContainerTests
     End Sub
 
     <Fact>
-    Public Sub Job3_ExtractsBillAndBuildingModelFiles()
+    Public Sub ExtractsBillAndBuildingModelFiles()
         Dim LContainer As BIMLVContainer = OpenContainer(MakeContainer(WriteP3BBill()))
         Dim LFiles() As String = Nothing
 
@@ -149,7 +149,7 @@ Public Class ContainerTests
     End Sub
 
     <Fact>
-    Public Sub Job4_LinkedModelsAndModelData()
+    Public Sub LinkedModelsAndModelData()
         Dim LContainer As BIMLVContainer = OpenContainer(MakeContainer(WriteP3BBill()))
         Dim LFiles() As String = Nothing
         Dim LModelData As bp_DINSPec91350_MultiModel.ModelData_Type = Nothing
@@ -162,7 +162,7 @@ Public Class ContainerTests
     End Sub
 
     <Fact>
-    Public Sub Job5_OwnBillComesBackWithModelsInFolderWhenDrawingsAreGone()
+    Public Sub OwnBillComesBackWithModelsInFolderWhenDrawingsAreGone()
         Dim LFile As String = MakeContainer(WriteP3BBill())
         File.Delete(Path.Combine(_Dir, "house.ifc"))
         File.Delete(Path.Combine(_Dir, "house.rvt"))
@@ -177,7 +177,7 @@ Public Class ContainerTests
     End Sub
 
     <Fact>
-    Public Sub Job5_PlainBillIsMadeP3BFromTheLinkModel()
+    Public Sub PlainBillIsMadeP3BFromTheLinkModel()
         Dim LContainer As BIMLVContainer = OpenContainer(MakeForeignContainer("bill.x86", "QtySplit", "I1_1"))
         Dim LModels As String = Path.Combine(_Dir, "models")
 
@@ -191,7 +191,7 @@ Public Class ContainerTests
     End Sub
 
     <Fact>
-    Public Sub Job6_BoQInfoNameAndLabel()
+    Public Sub BoQInfoNameAndLabel()
         Dim LInfo As clsBoQInfo = Nothing
 
         Assert.True(New BIMLVContainer().GetBoQInfo(WriteP3BBill(), LInfo))
@@ -200,7 +200,7 @@ Public Class ContainerTests
     End Sub
 
     <Fact>
-    Public Sub Job7_OpenReadEntryClose()
+    Public Sub OpenReadEntryClose()
         Dim LContainer As BIMLVContainer = OpenContainer(MakeContainer(WriteP3BBill()))
 
         Using LReader As New StreamReader(LContainer.GetStreamFromZipFile("house.ifc"))
