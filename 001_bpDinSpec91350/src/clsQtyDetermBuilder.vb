@@ -16,13 +16,11 @@ Friend Class clsQtyDetermBuilder
 
 
     Public Sub AddVariableFormulaToQtyDeterm(ByVal AValue As String)
-        Dim LQuantityString = MakeTakeoffFromVariableFormula(AValue)
-        AddQTakeoff(LQuantityString)
+        AddQTakeoff(MakeTakeoffFromVariableFormula(AValue))
     End Sub
 
     Public Sub AddValueFormulaToQtyDeterm(ByVal AValue As String)
-        Dim LQuantityString = MakeTakeoffFromValueFormula(AValue)
-        AddQTakeoff(LQuantityString)
+        AddQTakeoff(MakeTakeoffFromValueFormula(AValue))
     End Sub
 
 
