@@ -313,11 +313,11 @@ Public Class BIMLVContainer
                     For Each LLModel As bp_DINSPec91350_MultiModel.LinkModel_Type In LLinkModels
                         ' LinkedModel lists both ends of the link. The BoQ's own id is skipped, so
                         ' only the other models' locations are returned.
-                        For Each LLElement As String In LLModel.LinkedModel '--> Alle linked Entries zum ApplModel
+                        For Each LLinkedModelId As String In LLModel.LinkedModel '--> Alle linked Entries zum ApplModel
 
-                            If Not LLElement = LBoQApplModel.id Then
+                            If Not LLinkedModelId = LBoQApplModel.id Then
                                 Dim LLinkedApplModels = From LItm As ApplicationModel_Type In MultiModel.ApplicationModels
-                                                        Where LItm.id = LLElement
+                                                        Where LItm.id = LLinkedModelId
                                 For Each LAppModel As ApplicationModel_Type In LLinkedApplModels
                                     LFileList.Add(LAppModel.GetDataResourceLocation)
                                 Next
