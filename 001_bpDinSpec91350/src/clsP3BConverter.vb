@@ -125,19 +125,19 @@ Friend Class clsP3BConverter
 
     Public Function ConvertToMultiModel(ByVal AFileName As String, ByVal AModel As bp_DinSpec91350.bp_DINSPec91350_MultiModel.ApplicationModel_Type, ByVal AStream As IO.Stream) As Boolean
         Dim lResult As Boolean = False
-        Dim llp3bLinks As List(Of String)
+        Dim lModelIds As List(Of String)
 
         ' _Model must be set before ConvertQtySplits, because link conversion uses _Model.id.
         _Model = AModel
         DrawingMapCache.Clear()
 
-        llp3bLinks = New List(Of String)
+        lModelIds = New List(Of String)
         ' The link list starts with the BoQ model itself, followed by one id per drawing
         ' registered in GetP3BDrawings.
-        llp3bLinks.Add(_Model.id)
+        lModelIds.Add(_Model.id)
 
-        If GetP3BDrawings(AFileName, llp3bLinks) Then
-            If _Owner.AddLinksModelToMM(llp3bLinks) Then
+        If GetP3BDrawings(AFileName, lModelIds) Then
+            If _Owner.AddLinksModelToMM(lModelIds) Then
                 Dim lXMLDocument As New Xml.XmlDocument
 
                 lXMLDocument.Load(AFileName)
@@ -162,7 +162,7 @@ Friend Class clsP3BConverter
 
 #Region "private methods"
 
-    Private Function GetP3BDrawings(ByVal AFileName As String, ByVal ALinks As List(Of String)) As Boolean
+    Private Function GetP3BDrawings(ByVal AFileName As String, ByVal AModelIds As List(Of String)) As Boolean
         Dim lID As String
         Dim lResult As Boolean = False
         Dim lDrawingPath As String
@@ -214,7 +214,7 @@ Friend Class clsP3BConverter
             ' becomes True once any drawing was added.
             If _Owner.AddCadFileAsApplModelToMMC(lDrawingPath, lDrawingApp, lVersion, lID) Then
                 lResult = True
-                ALinks.Add(lID)
+                AModelIds.Add(lID)
                 ' The first entry per DrawingID wins, and only the file name of the path is kept
                 ' as location.
                 If Not DrawingMapCache.ContainsKey(lDrawingID) Then
@@ -441,7 +441,7 @@ Friend Class clsP3BConverter
     End Function
 
     Private Function SaveBuildingModels(ByVal AApplModelId As String, ByVal ALinkedModels As bp_DINSPEC91350_MultiModel.LinkModel_Type(), AProjectName As String, ByVal ACache As Hashtable) As Boolean
-        Dim lDrawingCache As clsP3BDrawingBuilder
+        Dim lDrawing As clsP3BDrawingBuilder
         Dim lBuildingModelID As String
         Dim lFormatType As String
         Dim lLocation As String
@@ -478,7 +478,7 @@ Friend Class clsP3BConverter
                                     lStream.CopyTo(lFile)
                                     lStream.Close()
 
-                                    lDrawingCache = New clsP3BDrawingBuilder With {.BoQModelID = AApplModelId _
+                                    lDrawing = New clsP3BDrawingBuilder With {.BoQModelID = AApplModelId _
                                                                         , .BuildingModelID = lBuildingModelID _
                                                                         , .P3BDrawing = lPath _
                                                                         , .P3BDrawingID = lDrawingId _
@@ -487,7 +487,7 @@ Friend Class clsP3BConverter
                                     ' Hashtable.Add throws on a duplicate building model id. The
                                     ' exception ends the loop with False, and the files saved so
                                     ' far remain.
-                                    ACache.Add(lBuildingModelID, lDrawingCache)
+                                    ACache.Add(lBuildingModelID, lDrawing)
                                 End If
                             End Using
                         End If
