@@ -1,5 +1,5 @@
 /*
- * Jobs 9 and 10 behind the licence check: the configuration manager's windows, created directly,
+ * Behind the licence check: the configuration manager's windows, created directly,
  * over an INI file in a temp folder, read and written through the kernel32 stand-in.
  */
 using System;
